@@ -1,0 +1,17 @@
+Imports System
+Imports System.ComponentModel
+Imports System.IO.Ports
+Imports Newtonsoft.Json.JsonTextWriter
+Imports Newtonsoft.Json
+Imports Newtonsoft.Json.Linq
+Imports System.Windows.Forms
+Imports System.IO.MemoryStream
+Imports System.Net.Sockets
+
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Public Class Form1
+    Inherits Form
+
+    'Required by the Windows Form Designer
+
+End Class
