@@ -35,7 +35,7 @@ Public Class Cmdconfig
     ''' interval, receive timeout; each value goes through Integer.Parse, so it is turned into text
     ''' and back.
     ''' </summary>
-    Public Sub New(ByVal args() As Integer)
+    Public Sub New(ByVal ParamArray args() As Integer)
         '建立一个新命令节点
         CmdValue = Integer.Parse(args(0)) '命令
         CmdSN = Integer.Parse(args(1)) '序号

@@ -14,7 +14,6 @@ Public MustInherit Class CommunicationProtocol
     ''' <summary>
     ''' 文本框显示Text队列
     ''' </summary>
-    Public UpdateUIqueue As Queue(Of (controlRT As Control, RuningLogConfig, Integer))
 
     ''' <summary>
     ''' 拼接命令数据   

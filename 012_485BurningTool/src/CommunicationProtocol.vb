@@ -18,6 +18,7 @@ Public MustInherit Class CommunicationProtocol
     ''' it.
     ''' </summary>
     Public m_Transmitter As Transmitter
+    Public UpdateUIqueue As Queue(Of (controlRT As Control, RuningLogConfig, Integer))
 
     ''' <summary>
     ''' 组装命令数据

@@ -231,4 +231,54 @@ Partial Public Class Form1
         RefreshProfilePlaceholder()
     End Sub
 
+    ''' <summary>
+    ''' The sidebar starts visible for employeeMode 0, beside the device and communication areas.
+    ''' </summary>
+    Private employeeMode As Integer
+    Private initialWindowsExpanded As Boolean = True
+    Private initialCommunicationExpanded As Boolean = True
+
+    ''' <summary>
+    ''' The split container whose first panel holds the settings sidebar.
+    ''' </summary>
+    Private ReadOnly Property SettingsPane As SplitContainer
+        Get
+            Return SplitContainer6
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Shows the settings sidebar, keeping the other two areas as they are, and brings the section
+    ''' into view.
+    ''' </summary>
+    Private Sub OpenSettingsSection(section As Control)
+        ApplyWorkspaceVisibility(True, Not splitContainer1.Panel1Collapsed, Not splitContainer1.Panel2Collapsed)
+        If section IsNot Nothing Then section.Focus()
+    End Sub
+
+    ''' <summary>
+    ''' Paints an owner-drawn combo item: the selection background, then the item text centred
+    ''' vertically.
+    ''' </summary>
+    Private Sub ComboBox_DrawItem(sender As Object, e As DrawItemEventArgs)
+        e.DrawBackground()
+        Dim comboBox = DirectCast(sender, ComboBox)
+        If e.Index >= 0 Then
+            TextRenderer.DrawText(e.Graphics, comboBox.GetItemText(comboBox.Items(e.Index)), e.Font, e.Bounds, e.ForeColor, TextFormatFlags.Left Or TextFormatFlags.VerticalCenter)
+        End If
+        e.DrawFocusRectangle()
+    End Sub
+
+    ''' <summary>
+    ''' The form's dots per inch. Mono's Windows Forms has no Control.DeviceDpi, so this reads the
+    ''' same value from the form's graphics.
+    ''' </summary>
+    Private Shadows ReadOnly Property DeviceDpi As Integer
+        Get
+            Using graphics = CreateGraphics()
+                Return CInt(graphics.DpiX)
+            End Using
+        End Get
+    End Property
+
 End Class

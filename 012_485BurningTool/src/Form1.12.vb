@@ -8,7 +8,6 @@ Imports System.Windows.Forms
 Imports System.IO.MemoryStream
 Imports System.Net.Sockets
 
-<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Public Class Form1
     Inherits Form
 

@@ -140,19 +140,19 @@ Partial Public Class Form1
 
     Private Sub ConfigureWorkspaceViews()
         ConfigureReadingLayout()
-        AddHandler FullViewButton.Click, Sub() ShowFullView()
-        AddHandler CommunicationViewButton.Click, Sub() ShowCommunicationOnly()
-        AddHandler UpgradeViewButton.Click, Sub() ShowDeviceOperations()
+        AddHandler FullViewButton.Click, Sub() ShowFullWorkspace()
+        AddHandler CommunicationViewButton.Click, Sub() ShowCommunicationFocus()
+        AddHandler UpgradeViewButton.Click, Sub() ShowUpgradeFocus()
         AddHandler SettingsViewButton.CheckedChanged, AddressOf WorkspaceVisibilityChanged
         AddHandler DevicesViewButton.CheckedChanged, AddressOf WorkspaceVisibilityChanged
         AddHandler LogViewButton.CheckedChanged, AddressOf WorkspaceVisibilityChanged
-        AddHandler AdvancedSettingsToggle.Click, Sub() ShowAdvancedSettings()
-        AddHandler HideSettingsButton.Click, Sub() HideSettingsView()
-        AddHandler HideDevicesButton.Click, Sub() HideDevicesView()
-        AddHandler HideCommunicationButton.Click, Sub() HideCommunicationView()
-        AddHandler SettingsActivityButton.Click, Sub() OpenSettingsView()
-        AddHandler DevicesActivityButton.Click, Sub() OpenDevicesView()
-        AddHandler CommunicationActivityButton.Click, Sub() OpenCommunicationView()
+        AddHandler AdvancedSettingsToggle.Click, Sub() ToggleAdvancedSettings()
+        AddHandler HideSettingsButton.Click, Sub() HideSettingsArea()
+        AddHandler HideDevicesButton.Click, Sub() HideDevicesArea()
+        AddHandler HideCommunicationButton.Click, Sub() HideCommunicationArea()
+        AddHandler SettingsActivityButton.Click, Sub() ToggleSettingsArea()
+        AddHandler DevicesActivityButton.Click, Sub() ToggleDevicesArea()
+        AddHandler CommunicationActivityButton.Click, Sub() ToggleCommunicationArea()
         ' Each menu item mirrors its button. The third argument opens the device view on click;
         ' the fourth opens the settings section that holds the button.
         BindWorkspaceCommand(OpenFirmwareMenu, Button3, True, False)
@@ -162,9 +162,8 @@ Partial Public Class Form1
         BindWorkspaceCommand(BootSearchMenu, btn_Reload, True, False)
         BindWorkspaceCommand(UpgradeMenu, Btn_Upgrade, True, False)
         BindWorkspaceCommand(GroupUpgradeMenu, Button1, True, False)
-        ' Opens whatever control sits at (5,5) in the settings panel, which may be Nothing if no
-        ' child covers that point.
-        AddHandler ManageProfilesMenu.Click, Sub() OpenSettingsSection(SettingsPane.Panel2.GetChildAtPoint(New Point(5, 5)))
+        ' Opens the device profile editor.
+        AddHandler ManageProfilesMenu.Click, Sub() OpenDeviceProfileEditor()
         AddHandler ExitMenu.Click, Sub() Close()
         AddHandler WorkspaceHelpMenu.Click, Sub() MessageBox.Show("接入一台 485 设备：确认固件、连接串口、先搜索后升级。" & vbCrLf & "接入多台设备：批量搜索返回后在设备列表勾选目标，再开始升级。", "操作建议", MessageBoxButtons.OK, MessageBoxIcon.Information)
         ConfigureWorkspaceTheme()
@@ -226,7 +225,7 @@ Partial Public Class Form1
         ' Called once now so the item matches the button before either event fires.
         synchronize(Nothing, EventArgs.Empty)
         AddHandler command.Click, Sub()
-                                      If showDevices Then OpenDevicesView()
+                                      If showDevices Then ApplyWorkspaceVisibility(Not SplitContainer6.Panel1Collapsed, True, Not splitContainer1.Panel2Collapsed)
                                       ' Only when the button's direct parent is a section inside
                                       ' the settings panel; buttons nested deeper are not found
                                       ' here.

@@ -130,7 +130,7 @@ Partial Public Class Form1
         ' button first and the combo takes the remaining width.
         portSelectorShell.Controls.Add(Cbo_Port)
         portSelectorShell.Controls.Add(refreshPortsButton)
-        AddHandler refreshPortsButton.Click, Sub() RefreshSerialPorts()
+        AddHandler refreshPortsButton.Click, Sub() RefreshPortsWhenIdle()
         usabilityHints.SetToolTip(refreshPortsButton, "刷新串口列表（先断开连接）")
 
         ' Enablement is re-evaluated only when the open button's caption changes, which keeps
@@ -208,8 +208,8 @@ Partial Public Class Form1
             End Sub
 
         usabilityHints.SetToolTip(Btn_Upgrade, "请先搜索并勾选需要升级的设备")
-        AddHandler Btn_Upgrade.TextChanged, Sub() RefreshUpgradeButtonStyle()
-        AddHandler Btn_Upgrade.EnabledChanged, Sub() RefreshUpgradeButtonHint()
+        AddHandler Btn_Upgrade.TextChanged, Sub() UpdateUpgradeAvailability()
+        AddHandler Btn_Upgrade.EnabledChanged, Sub() UpdateUpgradeAvailability()
         ' A disabled button raises no mouse events, so hover is detected on the parent panel.
         ' Btn_Upgrade.Bounds and e.Location are both in the panel's coordinates. The tip shows 20
         ' pixels below the cursor for 2500 ms.
@@ -375,9 +375,9 @@ Partial Public Class Form1
 
         FirmwareGroup.AutoSizeMode = AutoSizeMode.GrowAndShrink
 
-        ' ApplyCommunicationClearance is deferred to the Shown event, which a form raises only on
+        ' The communication panel sizing is deferred to the Shown event, which a form raises only on
         ' its first display.
-        AddHandler Shown, Sub() ApplyCommunicationClearance()
+        AddHandler Shown, Sub() ResizeCommunicationPanel(Nothing, EventArgs.Empty)
     End Sub
 
     ''' <summary>
@@ -452,7 +452,7 @@ Partial Public Class Form1
                 clearPathButton.Visible = Not String.IsNullOrWhiteSpace(Tb_HexFilePath.Text)
             End Sub)
         AddHandler Tb_HexFilePath.TextChanged, synchronizePath
-        AddHandler clearPathButton.Click, Sub() ClearSelectedFirmware()
+        AddHandler clearPathButton.Click, Sub() ClearHexFile()
         ' Invoked once so the display matches any path that was present before the handler was
         ' attached.
         synchronizePath(Nothing, EventArgs.Empty)
@@ -474,7 +474,7 @@ Partial Public Class Form1
                 ' Each click flips the caption between the pause and resume texts.
                 pauseButton.Text = If(pauseButton.Text = "暂停滚动", "继续滚动", "暂停滚动")
             End Sub
-        AddHandler exportButton.Click, Sub() ExportVisibleLog()
+        AddHandler exportButton.Click, Sub() ExportOutputLog()
 
         usabilityHints.SetToolTip(exportButton, "导出当前筛选后的可见日志")
         usabilityHints.SetToolTip(logFilterBox, "按关键字筛选显示；清空恢复历史记录")

@@ -514,11 +514,12 @@ Partial Public Class Form1
         Catch ex As System.Management.ManagementException
         Catch ex As UnauthorizedAccessException
         Catch ex As System.Runtime.InteropServices.COMException
+        Catch ex As NotImplementedException
         End Try
 
-        ' Sorts by the number after "COM", so COM3, COM10, COM4 become COM3, COM4, COM10 rather
-        ' than string order. Integer.Parse assumes every name is COM followed by digits.
-        For Each port In System.IO.Ports.SerialPort.GetPortNames().OrderBy(Function(value) Integer.Parse(value.Substring(3)))
+        ' Sorts by the number at the end of the name, so COM3, COM10, COM4 become COM3, COM4, COM10
+        ' rather than string order; names such as /dev/ttyUSB0 on Mono sort the same way.
+        For Each port In System.IO.Ports.SerialPort.GetPortNames().OrderBy(Function(value) Val(Regex.Match(value, "\d*$").Value))
             Cbo_Port.Items.Add(If(portDescriptions.ContainsKey(port), port & "  " & portDescriptions(port), port))
         Next
 

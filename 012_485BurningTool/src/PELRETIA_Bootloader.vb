@@ -51,6 +51,16 @@ Public MustInherit Class PELRETIA_Bootloader
         <Description("校验命令")> CheckCommand
     End Enum
 #End Region
+    ''' <summary>
+    ''' Step values of the network upgrade: ERRORSTEP is the NextAction that ends the run, the
+    ''' others are the CurrentStep codes (CmdType values) whose ProcessList node a phase uses.
+    ''' </summary>
+    Public Const ERRORSTEP As Integer = 70
+    Public Const DEVICEDISCOVERYSTEP As Integer = CmdType.SearchCommand
+    Public Const DEVICESUCCESSSSTEP As Integer = CmdType.skipCommand
+    Public Const FLASHWRITE As Integer = CmdType.WriteFlashData
+    Public Const FLASHERASE As Integer = CmdType.EraseFlashData
+    Public Const CHECKUPGRADEDATA As Integer = CmdType.CheckCommand
     Public m_config As PELRETIA_Bootloaderconfig
     ''' <summary>
     ''' Each builder turns its string arguments into one outgoing frame for the matching CmdType.
@@ -243,4 +253,23 @@ Public MustInherit Class PELRETIA_Bootloader
         End If
     End Sub
 
+End Class
+
+''' <summary>
+''' The named commands of the production group upgrade; each CommandCode is the command byte of
+''' the frame and the ProcessList code of the node that carries its arguments.
+''' </summary>
+Public NotInheritable Class ProcessCommand1
+    Public Shared ReadOnly 搜索 As New ProcessCommand1(PELRETIA_Bootloader.CmdType.SearchCommand)
+    Public Shared ReadOnly 跳转BootLoader As New ProcessCommand1(PELRETIA_Bootloader.CmdType.skipCommand)
+    Public Shared ReadOnly 设置升级波特率 As New ProcessCommand1(PELRETIA_Bootloader.CmdType.SetUpParameters)
+    Public Shared ReadOnly 发送升级数据 As New ProcessCommand1(PELRETIA_Bootloader.CmdType.WriteFlashData)
+    Public Shared ReadOnly 擦除FLASH As New ProcessCommand1(PELRETIA_Bootloader.CmdType.EraseFlashData)
+    Public Shared ReadOnly 结束升级 As New ProcessCommand1(PELRETIA_Bootloader.CmdType.CheckCommand)
+
+    Public ReadOnly CommandCode As Integer
+
+    Private Sub New(commandCode As Integer)
+        Me.CommandCode = commandCode
+    End Sub
 End Class

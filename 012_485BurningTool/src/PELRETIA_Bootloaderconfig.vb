@@ -101,3 +101,16 @@ Public Class PELRETIA_Bootloaderconfig
         Return True
     End Function
 End Class
+
+''' <summary>
+''' Flag bits of the receiver type byte above the 4-bit SN: bit 5 marks a one-octet receiver
+''' address, bit 6 a resent frame (the bit the upgrade loops OR in before a resend).
+''' </summary>
+Public Enum AddressType As Byte
+    OneOctet = &H20
+End Enum
+
+Public Enum ResendType As Byte
+    false_ = &H0
+    true_ = &H40
+End Enum

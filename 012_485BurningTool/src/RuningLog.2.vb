@@ -4,8 +4,7 @@
 Imports System.IO
 Imports System.Net.NetworkInformation
 
-Public Class RuningLog
-    Public Shared DisplayFont As New Font("Arial", 8, FontStyle.Regular)
+Partial Public Class RuningLog
     Public Shared EventFont As New Font("Arial", 8, FontStyle.Bold)
     ''' <summary>
     ''' Hyphens replace colons, which file names cannot contain; the relative name resolves

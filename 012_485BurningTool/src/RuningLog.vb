@@ -15,7 +15,7 @@ Imports System.Windows.Forms
 
 Imports System.Drawing.Drawing2D
 Imports System.Drawing
-Public Class RuningLog
+Partial Public Class RuningLog
     ''' <summary>
     ''' Minimum severity shown for non-serial records; read and written through Volatile so SetLevel
     ''' can change it from another thread.
@@ -114,7 +114,11 @@ Public Class RuningLog
             .cbSize = Marshal.SizeOf(GetType(ScrollInfo)),
             .fMask = &H7}
         ' &H1 selects the vertical bar; &H7 above requests range, page and position.
-        If Not GetScrollInfo(display.Handle, &H1, info) Then Return True
+        Try
+            If Not GetScrollInfo(display.Handle, &H1, info) Then Return True
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+            Return True
+        End Try
         Dim caret = display.GetPositionFromCharIndex(display.TextLength)
         ' Example: nMax 999 and nPage 200 give a threshold of 798, so nPos 798 or more counts as
         ' the bottom.
@@ -309,7 +313,10 @@ Public Class RuningLog
         Next
         following = Not PauseScrolling AndAlso IsFollowingTail() : selection = display.SelectionStart : selectionLength = display.SelectionLength : position = Nothing
         ' &H4DD fills position with the current scroll offset, which &H4DE writes back at the end.
-        SendScrollMessage(display.Handle, &H4DD, IntPtr.Zero, position)
+        Try
+            SendScrollMessage(display.Handle, &H4DD, IntPtr.Zero, position)
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+        End Try
         ' Old text is kept only when a rebuild must restore a non-tail view, to find where the new
         ' text starts inside it.
         fullText = If(changed AndAlso Not following, display.Text, Nothing)
@@ -434,7 +441,10 @@ Public Class RuningLog
         Dim restoredEnd = Math.Max(restoredStart, Math.Min(display.TextLength, selection + selectionLength - removalOffset))
         display.Select(restoredStart, restoredEnd - restoredStart)
         position.Y = Math.Max(0, position.Y - removedLines)
-        SendScrollMessage(display.Handle, &H4DE, IntPtr.Zero, position)
+        Try
+            SendScrollMessage(display.Handle, &H4DE, IntPtr.Zero, position)
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+        End Try
     End Sub
 
     ''' <summary>

@@ -1,11 +1,6 @@
 Partial Public Class SerialPort_PELRETIA_Bootloader
     Inherits PELRETIA_Bootloader
 
-    Sub New()
-        m_config = New PELRETIA_Bootloaderconfig
-        m_flowdic = New Dictionary(Of String, List(Of (Integer, Cmdconfig)))()
-        UpdateUIqueue = New Queue(Of (Control As Control, Text As RuningLogConfig, StrLineNumber As Integer))
-    End Sub
     ''' <summary>
     ''' Search payload: command byte C0, then the two rate arguments. Each must parse into a UInt16
     ''' (0 to 65535), or the conversion throws.

@@ -262,7 +262,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                         For j As Integer = 0 To gCmdconfig.CmdReceiveData.Count - 1
 
                             Dim rxdata = gCmdconfig.CmdReceiveData.Item(j)
-                            byte_leng = rxdata.Item2.Item(11)
+                            byte_leng = rxdata.Item2(11)
                             Dim tempstr As Byte() = New Byte(byte_leng - 1) {}
                             Array.Copy(rxdata.Item2, 12, tempstr, 0, tempstr.Length)
                             Dim hexstr As String = DataProcessing.ByteArrayToHexString(tempstr)
@@ -276,15 +276,15 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                             i3 = True
 
                             For i2 As Integer = 0 To gTable.Rows.Count - 1
-                                byte_leng = rxdata.Item2.Item(11)
+                                byte_leng = rxdata.Item2(11)
 
                                 ' A row counts as the same device only if address, type and hex ID
                                 ' all match. Address alone is not enough.
-                                If (gTable.Rows(i2).Cells(2).Value = rxdata.Item2.Item(0) AndAlso gTable.Rows(i2).Cells(3).Value = rxdata.Item2.Item(2) AndAlso hexstr.Trim.Equals(CType(gTable.Rows(i2).Cells(9).Value, String))) Then
+                                If (gTable.Rows(i2).Cells(2).Value = rxdata.Item2(0) AndAlso gTable.Rows(i2).Cells(3).Value = rxdata.Item2(2) AndAlso hexstr.Trim.Equals(CType(gTable.Rows(i2).Cells(9).Value, String))) Then
 
-                                    If rxdata.Item2.Item(8) = 1 Then
+                                    If rxdata.Item2(8) = 1 Then
                                         gTable.Rows(i2).Cells(5).Value = "Boot"
-                                    ElseIf rxdata.Item2.Item(8) = 2 Then
+                                    ElseIf rxdata.Item2(8) = 2 Then
                                         gTable.Rows(i2).Cells(5).Value = "APP"
                                     Else
                                         gTable.Rows(i2).Cells(5).Value = "未知"
@@ -293,7 +293,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                                     ' version-length byte.
                                     byte_leng += 12
 
-                                    Dim versionLength As Integer = rxdata.Item2.Item(byte_leng)
+                                    Dim versionLength As Integer = rxdata.Item2(byte_leng)
 
                                     Dim versionData As Byte() = New Byte(versionLength - 1) {}
 
@@ -317,15 +317,15 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                             Next
                             If i3 Then
                                 gTable.Rows.Add()
-                                If rxdata.Item2.Item(8) = 1 Then
+                                If rxdata.Item2(8) = 1 Then
                                     gTable.Rows(gTable.Rows.Count - 1).Cells(5).Value = "Boot"
-                                ElseIf rxdata.Item2.Item(8) = 2 Then
+                                ElseIf rxdata.Item2(8) = 2 Then
                                     gTable.Rows(gTable.Rows.Count - 1).Cells(5).Value = "APP"
                                 Else
                                     gTable.Rows(gTable.Rows.Count - 1).Cells(5).Value = "未知"
                                 End If
                                 byte_leng += 12
-                                Dim versionLength As Integer = rxdata.Item2.Item(byte_leng)
+                                Dim versionLength As Integer = rxdata.Item2(byte_leng)
 
 
                                 Dim versionData As Byte() = New Byte(versionLength - 1) {}

@@ -11,6 +11,7 @@ Imports System.Reflection.Emit
 Imports System.Windows.Forms.ListView
 
 Imports Newtonsoft.Json
+Imports _485_BurningTool.DataProcessing
 
 Partial Public Class SerialPort_PELRETIA_Bootloader
     Inherits PELRETIA_Bootloader

@@ -9,6 +9,7 @@
 ' then hands it to the transmitter. The steps share m_config, the serial controller's receive
 ' queue, its special receive flag and its current baud rate.
 Imports Newtonsoft.Json
+Imports _485_BurningTool.DataProcessing
 
 Partial Public Class SerialPort_PELRETIA_Bootloader
     Inherits PELRETIA_Bootloader
@@ -70,7 +71,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
 
                 ' The frame is stored in CmdSendData so that step 6 can resend exactly the same
                 ' bytes at the second rate.
-                sendCommand = AssembleCommandData1(ProcessCommand1.搜索.CommandCode, {CmdSend.CmdArgs(0), CmdSend.CmdArgs(1)})
+                sendCommand = AssembleCommandData1(ProcessCommand1.搜索.CommandCode, New String() {CmdSend.CmdArgs(0), CmdSend.CmdArgs(1)})
 
                 CmdSend.CmdSendData = sendCommand
                 SerialController.m_SpecialReceiveFlag = ProcessCommand1.搜索.CommandCode
@@ -175,7 +176,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
 
                 ' CurrentStep still holds the jump code set in step 2, and only CmdArgs(0) goes
                 ' into the frame.
-                sendCommand = AssembleCommandData1(Parameterlist.CurrentStep, {CmdSend.CmdArgs(0)})
+                sendCommand = AssembleCommandData1(Parameterlist.CurrentStep, New String() {CmdSend.CmdArgs(0)})
                 CmdSend.CmdSendData = sendCommand
                 AddQueue(Parameterlist.RText_OutputText, New RuningLogConfig($"发送跳转命令!{ByteToString2(sendCommand)}", Color.Black), 1)
 
@@ -224,7 +225,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 m_config.MyAddress = Parameterlist.StartAddress
                 m_config.ReceiverAddress = Parameterlist.ReceiveAddress
                 m_config.DeviceType = Parameterlist.DeviceType
-                sendCommand = AssembleCommandData1(ProcessCommand1.搜索.CommandCode, {CmdSend.CmdArgs(0), CmdSend.CmdArgs(1)})
+                sendCommand = AssembleCommandData1(ProcessCommand1.搜索.CommandCode, New String() {CmdSend.CmdArgs(0), CmdSend.CmdArgs(1)})
 
                 CmdSend.CmdSendData = sendCommand
                 SerialController.m_SpecialReceiveFlag = ProcessCommand1.搜索.CommandCode
@@ -325,7 +326,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
 
                 ' The frame carries CmdArgs(0) and CmdArgs(1). Parameterlist.UpgradeBaudRate
                 ' appears only in the log line here.
-                sendCommand = AssembleCommandData1(ProcessCommand1.设置升级波特率.CommandCode, {CmdSend.CmdArgs(0), CmdSend.CmdArgs(1)})
+                sendCommand = AssembleCommandData1(ProcessCommand1.设置升级波特率.CommandCode, New String() {CmdSend.CmdArgs(0), CmdSend.CmdArgs(1)})
 
                 CmdSend.CmdSendData = sendCommand
 
@@ -374,7 +375,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 m_config.MyAddress = Parameterlist.StartAddress
                 m_config.ReceiverAddress = Parameterlist.ReceiveAddress
                 m_config.DeviceType = Parameterlist.DeviceType
-                sendCommand = AssembleCommandData1(ProcessCommand1.搜索.CommandCode, {CmdSend.CmdArgs(0), CmdSend.CmdArgs(1)})
+                sendCommand = AssembleCommandData1(ProcessCommand1.搜索.CommandCode, New String() {CmdSend.CmdArgs(0), CmdSend.CmdArgs(1)})
 
                 CmdSend.CmdSendData = sendCommand
                 SerialController.m_SpecialReceiveFlag = ProcessCommand1.搜索.CommandCode
@@ -441,7 +442,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
 
                 ' The erase frame carries three arguments, and the log reports CmdArgs(1) as the
                 ' start address and CmdArgs(2) as the length.
-                sendCommand = AssembleCommandData1(ProcessCommand1.擦除FLASH.CommandCode, {CmdSend.CmdArgs(0), CmdSend.CmdArgs(1), CmdSend.CmdArgs(2)})
+                sendCommand = AssembleCommandData1(ProcessCommand1.擦除FLASH.CommandCode, New String() {CmdSend.CmdArgs(0), CmdSend.CmdArgs(1), CmdSend.CmdArgs(2)})
 
                 CmdSend.CmdSendData = sendCommand
 
@@ -514,7 +515,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 CmdSend.setCmdReceiveStatus(False)
 
                 ' The block's offset and its data as a hex string are the two arguments.
-                sendCommand = AssembleCommandData1(ProcessCommand1.发送升级数据.CommandCode, {CmdWrite.AddressOffset, ByteArrayToHexString(CmdWrite.Data.ToArray)})
+                sendCommand = AssembleCommandData1(ProcessCommand1.发送升级数据.CommandCode, New String() {CmdWrite.AddressOffset, ByteArrayToHexString(CmdWrite.Data.ToArray)})
 
                 CmdSend.CmdSendData = sendCommand
 
@@ -561,7 +562,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 ' CheckCommand builds an integer list from the file config. It is sent as JSON
                 ' text after SendAddr, EndAddr and BlockLength.
                 Dim CmdSendCheck As List(Of Integer) = CheckCommand(sendfileconfig)
-                sendCommand = AssembleCommandData1(ProcessCommand1.结束升级.CommandCode, {sendfileconfig.SendAddr, sendfileconfig.EndAddr, sendfileconfig.BlockLength, JsonConvert.SerializeObject(CmdSendCheck)})
+                sendCommand = AssembleCommandData1(ProcessCommand1.结束升级.CommandCode, New String() {sendfileconfig.SendAddr, sendfileconfig.EndAddr, sendfileconfig.BlockLength, JsonConvert.SerializeObject(CmdSendCheck)})
 
                 AddQueue(Parameterlist.RText_OutputText, New RuningLogConfig($"发送升级校验命令{ByteToString2(sendCommand)}!", Color.Black), 1)
                 CmdSend.CmdSendData = sendCommand
@@ -604,7 +605,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 SerialController.m_ReceiveQueue.Add(CmdSend)
                 CmdSend.setCmdReceiveStatus(False)
 
-                sendCommand = AssembleCommandData1(Parameterlist.CurrentStep, {CmdSend.CmdArgs(0)})
+                sendCommand = AssembleCommandData1(Parameterlist.CurrentStep, New String() {CmdSend.CmdArgs(0)})
 
                 CmdSend.CmdSendData = sendCommand
                 AddQueue(Parameterlist.RText_OutputText, New RuningLogConfig($"发送跳转命令!{ByteToString2(sendCommand)}", Color.Black), 1)

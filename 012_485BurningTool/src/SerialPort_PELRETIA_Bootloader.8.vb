@@ -161,7 +161,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                     ' wrapped packet.
                     Dim UDPCmd As New List(Of Byte)
                     UDPCmd.AddRange({&H3, Parameterlist.Throughport, Parameterlist.NTimeOut})
-                    SendData = AssembleCommandData1(192, {ComBlock.CmdArgs(0), ComBlock.CmdArgs(1)})
+                    SendData = AssembleCommandData1(192, New String() {ComBlock.CmdArgs(0), ComBlock.CmdArgs(1)})
                     UDPCmd.AddRange(SendData)
                     ComBlock.CmdSendData = FillSendDataPacket(UDPCmd.ToArray)
                     AddQueue(Parameterlist.RText_OutputText, New RuningLogConfig("发送搜索命令!:", Color.Black, RuningLog.DisplayFont, SendData), 1)
@@ -271,7 +271,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                     ComBlock.setCmdReceiveStatus(False)
                     Dim UDPCmd As New List(Of Byte)
                     UDPCmd.AddRange({&H3, Parameterlist.Throughport, Parameterlist.NTimeOut})
-                    SendData = AssembleCommandData1(192, {ComBlock.CmdArgs(0), ComBlock.CmdArgs(1)})
+                    SendData = AssembleCommandData1(192, New String() {ComBlock.CmdArgs(0), ComBlock.CmdArgs(1)})
 
                     UDPCmd.AddRange(SendData)
 
@@ -310,7 +310,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                     ' DEVICESUCCESSSSTEP as set in state 45, with the single argument 1. The
                     ' log labels it a jump command. State 30 sends the same code with argument
                     ' 2.
-                    SendData = AssembleCommandData1(Parameterlist.CurrentStep, {1})
+                    SendData = AssembleCommandData1(Parameterlist.CurrentStep, New String() {1})
                     UDPCmd.AddRange(SendData)
                     ComBlock.CmdSendData = FillSendDataPacket(UDPCmd.ToArray)
 
@@ -417,7 +417,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                     ComBlock.setCmdReceiveStatus(False)
                     Dim UDPCmd As New List(Of Byte)
                     UDPCmd.AddRange({&H3, Parameterlist.Throughport, Parameterlist.NTimeOut})
-                    SendData = AssembleCommandData1(192, {ComBlock.CmdArgs(0), ComBlock.CmdArgs(1)})
+                    SendData = AssembleCommandData1(192, New String() {ComBlock.CmdArgs(0), ComBlock.CmdArgs(1)})
                     UDPCmd.AddRange(SendData)
                     ComBlock.CmdSendData = FillSendDataPacket(UDPCmd.ToArray)
                     AddQueue(Parameterlist.RText_OutputText, New RuningLogConfig("发送搜索命令!:", Color.Black, RuningLog.DisplayFont, SendData), 1)
@@ -452,7 +452,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                     ' Code 194 carries only the block's first two CmdArgs. UpgradeBaudRate
                     ' appears in the log line below but is not itself part of this device
                     ' command.
-                    SendData = AssembleCommandData1(194, {ComBlock.CmdArgs(0), ComBlock.CmdArgs(1)})
+                    SendData = AssembleCommandData1(194, New String() {ComBlock.CmdArgs(0), ComBlock.CmdArgs(1)})
                     UDPCmd.AddRange(SendData)
                     ComBlock.CmdSendData = FillSendDataPacket(UDPCmd.ToArray)
                     ' Two log lines go out for one send: the target upgrade rate, then the hex
@@ -559,7 +559,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
 
                     Dim UDPCmd As New List(Of Byte)
                     UDPCmd.AddRange({&H3, Parameterlist.Throughport, Parameterlist.NTimeOut})
-                    SendData = AssembleCommandData1(192, {ComBlock.CmdArgs(0), ComBlock.CmdArgs(1)})
+                    SendData = AssembleCommandData1(192, New String() {ComBlock.CmdArgs(0), ComBlock.CmdArgs(1)})
                     UDPCmd.AddRange(SendData)
                     ComBlock.CmdSendData = FillSendDataPacket(UDPCmd.ToArray)
                     AddQueue(Parameterlist.RText_OutputText, New RuningLogConfig("发送搜索命令!:", Color.Black, RuningLog.DisplayFont, SendData), 1)
@@ -601,7 +601,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                     ' Code 197 takes three CmdArgs from the FLASHERASE block. The log reports
                     ' CmdArgs(1) as the start address and CmdArgs(2) as the length, so those
                     ' must be set on that block before this state runs.
-                    SendData = AssembleCommandData1(197, {ComBlock.CmdArgs(0), ComBlock.CmdArgs(1), ComBlock.CmdArgs(2)})
+                    SendData = AssembleCommandData1(197, New String() {ComBlock.CmdArgs(0), ComBlock.CmdArgs(1), ComBlock.CmdArgs(2)})
                     UDPCmd.AddRange(SendData)
                     ComBlock.CmdSendData = FillSendDataPacket(UDPCmd.ToArray)
                     AddQueue(Parameterlist.RText_OutputText, New RuningLogConfig(String.Format("开始擦除Flash数据。起始地址{0}-长度：{1}!", ComBlock.CmdArgs(1), ComBlock.CmdArgs(2)), Color.Black), 1)
@@ -738,7 +738,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 UDPCmd.AddRange({&H3, Parameterlist.Throughport, Parameterlist.NTimeOut})
                 ' The packet is code 195 with the entry's Item1 and Item2's bytes turned into
                 ' a hex string.
-                SendData = AssembleCommandData1(195, {value.Item1, DataProcessing.ByteArrayToHexString(value.Item2.ToArray)})
+                SendData = AssembleCommandData1(195, New String() {value.Item1, DataProcessing.ByteArrayToHexString(value.Item2.ToArray)})
                 UDPCmd.AddRange(SendData)
                 ComBlock.CmdSendData = FillSendDataPacket(UDPCmd.ToArray)
                 AddQueue(Parameterlist.RText_OutputText, New RuningLogConfig(String.Format("开始发送升级数据包【{0}】!", ComBlock.CmdWriteIndex.ToString), Color.Blue), 1)
@@ -781,7 +781,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                     Dim UDPCmd As New List(Of Byte)
                     UDPCmd.AddRange({&H3, Parameterlist.Throughport, Parameterlist.NTimeOut})
 
-                    SendData = AssembleCommandData1(201, {sendConfig.SendAddr, sendConfig.EndAddr, sendConfig.BlockLength, JsonConvert.SerializeObject(dd)})
+                    SendData = AssembleCommandData1(201, New String() {sendConfig.SendAddr, sendConfig.EndAddr, sendConfig.BlockLength, JsonConvert.SerializeObject(dd)})
                     UDPCmd.AddRange(SendData)
                     ComBlock.CmdSendData = FillSendDataPacket(UDPCmd.ToArray)
                     AddQueue(Parameterlist.RText_OutputText, New RuningLogConfig("发送升级校验命令!", Color.Black), 1)
@@ -819,7 +819,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                     UDPCmd.AddRange({&H3, Parameterlist.Throughport, Parameterlist.NTimeOut})
                     ' Same code as state 7, taken from CurrentStep, which is
                     ' DEVICESUCCESSSSTEP since state 27, but with argument 2.
-                    SendData = AssembleCommandData1(Parameterlist.CurrentStep, {2})
+                    SendData = AssembleCommandData1(Parameterlist.CurrentStep, New String() {2})
                     UDPCmd.AddRange(SendData)
                     ComBlock.CmdSendData = FillSendDataPacket(UDPCmd.ToArray)
 

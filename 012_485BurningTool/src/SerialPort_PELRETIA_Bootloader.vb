@@ -10,6 +10,11 @@ Imports Newtonsoft.Json
 Partial Public Class SerialPort_PELRETIA_Bootloader
     Inherits PELRETIA_Bootloader
 
+    Sub New()
+        m_config = New PELRETIA_Bootloaderconfig
+        m_flowdic = New Dictionary(Of String, List(Of (Integer, Cmdconfig)))()
+        UpdateUIqueue = New Queue(Of (Control As Control, Text As RuningLogConfig, StrLineNumber As Integer))
+    End Sub
     Public _dataHeadLength As UInt16 = 15
     Public _dataCRCLength As UInt16 = 2
     Public _fixedHead As Byte() = {&HAA, &H55}
