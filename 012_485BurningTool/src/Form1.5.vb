@@ -467,7 +467,7 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.Text = String.Format("{0}_V{1}", Application.ProductName, Application.ProductVersion)
-        NormalizeDeviceColumns()
+        ConfigureDeviceTable()
         RuningLog.Attach(RText_OutputText)
         Cmb_CommunicationMode_GetProtocolList()
         Cmb_CommunicationProtocol_GetProtocolList()
@@ -488,7 +488,7 @@ Partial Public Class Form1
     ''' are replaced in that order. DisplayIndex then sets only the on-screen order; for example,
     ''' Column5 is shown third while its Index stays 4.
     ''' </summary>
-    Private Sub NormalizeDeviceColumns()
+    Private Sub ConfigureDeviceTable()
         Dim expectedColumns = New DataGridViewColumn() {Column1, Column2, Column3, Column4, Column5, Column6, Column7, Column8, Column9, Column10}
         If expectedColumns.Where(Function(column, index) column.Index <> index).Any() Then
             DataGridView1.Columns.Clear()

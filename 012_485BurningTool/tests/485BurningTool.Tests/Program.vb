@@ -1,0 +1,31 @@
+' Runs each test in turn and prints PASS or FAIL with the reason; the exit code is the number of
+' failures, so the test command stops on any of them.
+Imports _485_BurningTool
+
+Module Program
+    Private failures As Integer
+
+    Private Sub Run(name As String, test As Action)
+        Try
+            test()
+            Console.WriteLine("PASS " & name)
+        Catch ex As Exception
+            failures += 1
+            Console.WriteLine("FAIL " & name & ": " & ex.ToString())
+        End Try
+    End Sub
+
+    Friend Sub Check(ok As Boolean, text As String)
+        If Not ok Then Throw New Exception(text)
+    End Sub
+
+    <STAThread>
+    Function Main() As Integer
+        Run("main window opens and closes", AddressOf MainWindowTests.OpensAndCloses)
+        Run("profile store seeds, round-trips and keeps unknown fields", AddressOf DeviceProfileTests.SeedsAndRoundTrips)
+        Run("profile store refuses duplicate types and uneven blocks", AddressOf DeviceProfileTests.RefusesInvalidDocuments)
+        Run("search frame carries its length and checksum; replies are checked", AddressOf ProtocolTests.ChecksumAndHex)
+        Console.WriteLine($"{failures} failed")
+        Return failures
+    End Function
+End Module
