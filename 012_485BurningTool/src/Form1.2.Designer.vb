@@ -35,6 +35,7 @@ Partial Class Form1
     Friend WithEvents ClearCommunicationLog As Button
     Friend WithEvents CommunicationSelectors As FlowLayoutPanel
     Friend WithEvents SerialDisplayMode As ComboBox
+    Friend WithEvents SerialTextEncoding As ComboBox
     Friend WithEvents CommunicationInput As TableLayoutPanel
     Friend WithEvents SerialInputHint As Label
     Friend WithEvents DeviceStatusStrip As StatusStrip

@@ -331,6 +331,7 @@ Partial Public Class Form1
         ' explicit call below.
         If SerialDisplayMode.SelectedIndex < 0 Then SerialDisplayMode.SelectedIndex = 4
         AddHandler SerialDisplayMode.SelectedIndexChanged, AddressOf UpdateCommunicationView
+        AddHandler SerialTextEncoding.SelectedIndexChanged, AddressOf UpdateCommunicationView
         UpdateCommunicationView(Nothing, EventArgs.Empty)
         AddHandler ActionLayout.SizeChanged, AddressOf ResizeActionPanel
         AddHandler splitContainer2.SizeChanged, AddressOf ResizeActionPanel
@@ -368,7 +369,7 @@ Partial Public Class Form1
         ' gives view 3; view 4 also selects log level 0, every other view level 1.
         Dim viewMode As Integer = (New Integer() {0, 4, 1, 2, 3})(SerialDisplayMode.SelectedIndex)
         RuningLog.SetLevel(If(viewMode = 4, 0, 1))
-        RuningLog.SetView(viewMode, "gb2312")
+        RuningLog.SetView(viewMode, SerialTextEncoding.Text)
     End Sub
 
     Private IsUpgradeAllSel As Boolean = False

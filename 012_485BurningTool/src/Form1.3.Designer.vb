@@ -199,6 +199,10 @@ Partial Class Form1
         Button5.Text = "擦除Flash"
         Button6.Text = "设置波特率"
         Button4.Text = "其它命令"
+        For Each deviceAction In New Button() {Button5, Button6, Button4}
+            deviceAction.AutoSize = True
+            deviceAction.AutoSizeMode = AutoSizeMode.GrowAndShrink
+        Next
         DeviceActions.Controls.AddRange(New Control() {Button5, Button6, Button4})
         DeviceActions.AutoSize = True
         DeviceActions.Dock = DockStyle.Fill
@@ -235,7 +239,7 @@ Partial Class Form1
         Button1.Text = "群组升级"
         UpgradeActions.Controls.AddRange(New Control() {Btn_Search, btn_Reload, Btn_Upgrade, Button1})
         UpgradeActions.AutoSize = True
-        AddToTable(DeviceSectionHeader, 3, DeviceSectionTitle, UpgradeActions, HideDevicesButton)
+        AddToTable(DeviceSectionHeader, 2, DeviceSectionTitle, HideDevicesButton)
         Button3.Text = "打开固件"
         Button9.Text = "重新加载"
         FileActions.Controls.AddRange(New Control() {Button3, Button9})
@@ -257,7 +261,7 @@ Partial Class Form1
         FirmwareGroup.Dock = DockStyle.Fill
         FirmwareGroup.AutoSize = True
         FirmwareGroup.Controls.Add(FirmwareLayout)
-        AddToTable(ActionLayout, 1, DeviceSectionHeader, FirmwareGroup)
+        AddToTable(ActionLayout, 1, DeviceSectionHeader, FirmwareGroup, UpgradeActions)
         splitContainer2.Orientation = Orientation.Horizontal
         splitContainer2.Dock = DockStyle.Fill
         splitContainer2.Panel1.Controls.Add(ActionLayout)
@@ -287,6 +291,10 @@ Partial Class Form1
         SerialDisplayMode.DropDownStyle = ComboBoxStyle.DropDownList
         SerialDisplayMode.Items.AddRange(New Object() {"流程日志", "详细流程", "串口文本", "原始 HEX", "流程日志＋串口文本"})
         CommunicationSelectors.Controls.Add(SerialDisplayMode)
+        SerialTextEncoding.DropDownStyle = ComboBoxStyle.DropDownList
+        SerialTextEncoding.Items.AddRange(New Object() {"gb2312", "utf-8"})
+        SerialTextEncoding.SelectedIndex = 0
+        CommunicationSelectors.Controls.Add(SerialTextEncoding)
         CommunicationSelectors.AutoSize = True
         ClearCommunicationLog.Text = "清空"
         AddToTable(CommunicationActions, 2, CommunicationSelectors, ClearCommunicationLog)
