@@ -8,6 +8,9 @@ export MONO_IOMAP=all
 export MONO_PATH="$PWD/build"
 dotnet build 012_485BurningTool/src/485BurningTool.vbproj -nologo -v q
 dotnet build 012_485BurningTool/tests/485BurningTool.Tests/485BurningTool.Tests.vbproj -nologo -v q
+# The bootloader device stand-in, and the shim that lets Mono's SerialPort open a socat pty.
+dotnet build stubs/BootloaderDevice/BootloaderDevice.vbproj -nologo -v q
+gcc -shared -fPIC -o stubs/ptyserial/ptyserial.so stubs/ptyserial/ptyserial.c -ldl
 for project in 0*_part/src/*.csproj; do
   dotnet build "$project" -nologo -v q
 done
@@ -18,7 +21,7 @@ run() {
   timeout 300 xvfb-run -a -s "-screen 0 1400x900x24" mono --debug "$@"
 }
 
-(cd 012_485BurningTool/tests/485BurningTool.Tests/bin/Debug/net48 && run ./485BurningTool.Tests.exe)
+(cd 012_485BurningTool/tests/485BurningTool.Tests/bin/Debug/net48 && LD_PRELOAD="$OLDPWD/stubs/ptyserial/ptyserial.so" run ./485BurningTool.Tests.exe)
 
 # Checks that pass on Mono today; the others are listed in the README.
 for check in 001_part/src/bin/Debug/net48/ResponsiveLayoutChecks.exe \

@@ -164,7 +164,7 @@ Partial Class Form1
         Txt_Myaddr.Text = "0"
         Txt_startaddr.Text = "1"
         Txt_stopaddr.Text = "32"
-        l_DeviceType.Text = "26"
+        l_DeviceType.Text = "1A"
         txt_BootTimeout.Text = "3000"
         EffTime.Text = "500"
         ResendNumber.Text = "3"

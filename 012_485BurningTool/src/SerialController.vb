@@ -133,8 +133,24 @@ Public Class SerialController
     ''' These overridable hooks let a subclass replace the real SerialPort open, close, state and
     ''' byte-count calls.
     ''' </summary>
+    Private pollGeneration As Integer
     Protected Overridable Sub OpenPortCore(ByVal port As SerialPort)
         port.Open()
+        ' Mono's SerialPort never raises DataReceived, so there a background loop calls the
+        ' handler whenever bytes are waiting, until the port closes or is opened again.
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then
+            Dim generation = Interlocked.Increment(pollGeneration)
+            Dim poller As New Thread(Sub()
+                                         Do While port.IsOpen AndAlso generation = pollGeneration
+                                             Try
+                                                 If port.BytesToRead > 0 Then DataReceivedHandler(port, Nothing)
+                                             Catch ex As Exception When TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is IO.IOException
+                                             End Try
+                                             Thread.Sleep(5)
+                                         Loop
+                                     End Sub) With {.IsBackground = True}
+            poller.Start()
+        End If
     End Sub
     Protected Overridable Sub ClosePortCore(ByVal port As SerialPort)
         port.Close()
