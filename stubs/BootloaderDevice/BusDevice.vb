@@ -38,9 +38,9 @@ Public Class BusDevice
         Dim status As Byte = 0
         Dim data As New List(Of Byte)()
         Select Case command
-            Case &HC0 ' search: mode, hardware and software version, ID, version text
+            Case &HC0 ' search: mode, hardware and software version (0, none), ID, version text
                 status = Mode
-                data.Add(1) : data.Add(1)
+                data.Add(0) : data.Add(0)
                 data.Add(CByte(Id.Length)) : data.AddRange(Id)
                 Dim versionBytes = Text.Encoding.ASCII.GetBytes(Version)
                 data.Add(CByte(versionBytes.Length)) : data.AddRange(versionBytes)

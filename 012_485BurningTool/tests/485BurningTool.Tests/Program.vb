@@ -25,6 +25,7 @@ Module Program
         Run("profile store seeds, round-trips and keeps unknown fields", AddressOf DeviceProfileTests.SeedsAndRoundTrips)
         Run("profile store refuses duplicate types and uneven blocks", AddressOf DeviceProfileTests.RefusesInvalidDocuments)
         Run("search over the serial link lists the stand-in devices", AddressOf SerialBusTests.SearchFindsDevices)
+        Run("upgrade writes the firmware to the selected device", AddressOf SerialBusTests.UpgradeWritesFirmware)
         Run("search frame carries its length and checksum; replies are checked", AddressOf ProtocolTests.ChecksumAndHex)
         Console.WriteLine($"{failures} failed")
         Return failures

@@ -33,28 +33,32 @@ Module SerialBusTests
         Return DirectCast(form.Controls.Find(name, True)(0), T)
     End Function
 
-    Sub SearchFindsDevices()
+    ''' <summary>Opens the pty, searches addresses 1 and 2 for type 26 and waits for the expected rows.</summary>
+    Private Function OpenAndSearch(form As Form1, port As String, expectedRows As Integer) As DataGridView
+        form.Show()
+        Application.DoEvents()
+        Find(Of ComboBox)(form, "Cbo_Port").Text = port
+        ' Device type and address range are hexadecimal: type 1A is 26, addresses 1 and 2.
+        Find(Of TextBox)(form, "l_DeviceType").Text = "1A"
+        Find(Of TextBox)(form, "Txt_startaddr").Text = "1"
+        Find(Of TextBox)(form, "Txt_stopaddr").Text = "2"
+        Find(Of Button)(form, "Btn_OpenPort").PerformClick()
+        Check(WaitFor(Function() Find(Of Button)(form, "Btn_OpenPort").Text = "断开串口", 3000), "the pty does not open")
+        Find(Of Button)(form, "Btn_Search").PerformClick()
+        Dim grid = Find(Of DataGridView)(form, "DataGridView1")
+        Check(WaitFor(Function() grid.Rows.Count = expectedRows, 30000), $"search found {grid.Rows.Count} devices, not {expectedRows}")
+        ' Stops the search and lets the worker finish its step.
+        Find(Of Button)(form, "Btn_Search").PerformClick()
+        WaitFor(Function() False, 1000)
+        Return grid
+    End Function
+
+    Private Sub RunOnBus(test As Action(Of Form1, String), ParamArray devices As String())
         Dim processes As New List(Of Process)()
         Try
-            Dim port = StartBus(processes, "26:1:DC3262BDC7AC:RCU_A", "26:2")
+            Dim port = StartBus(processes, devices)
             Using form As New Form1()
-                form.Show()
-                Application.DoEvents()
-                Find(Of ComboBox)(form, "Cbo_Port").Text = port
-                ' Device type and address range are hexadecimal: type 1A is 26, addresses 1 and 2.
-                Find(Of TextBox)(form, "l_DeviceType").Text = "1A"
-                Find(Of TextBox)(form, "Txt_startaddr").Text = "1"
-                Find(Of TextBox)(form, "Txt_stopaddr").Text = "2"
-                Find(Of Button)(form, "Btn_OpenPort").PerformClick()
-                Check(WaitFor(Function() Find(Of Button)(form, "Btn_OpenPort").Text = "断开串口", 3000), "the pty does not open")
-                Find(Of Button)(form, "Btn_Search").PerformClick()
-                Dim grid = Find(Of DataGridView)(form, "DataGridView1")
-                Check(WaitFor(Function() grid.Rows.Count = 2, 30000), $"search found {grid.Rows.Count} devices, not 2")
-                Dim first = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells(2).Value) = 1)
-                Check(CInt(first.Cells(3).Value) = 26 AndAlso CStr(first.Cells(9).Value) = "DC3262BDC7AC" AndAlso CStr(first.Cells(4).Value) = "RCU_A", "the search reply is misread")
-                Find(Of Button)(form, "Btn_Search").PerformClick()
-                ' Lets the worker finish its step, which may update the window, before it closes.
-                WaitFor(Function() False, 1000)
+                test(form, port)
                 form.Close()
             End Using
         Finally
@@ -63,4 +67,50 @@ Module SerialBusTests
             Next
         End Try
     End Sub
+
+    Sub SearchFindsDevices()
+        RunOnBus(Sub(form, port)
+                     Dim grid = OpenAndSearch(form, port, 2)
+                     Dim first = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells(2).Value) = 1)
+                     Check(CInt(first.Cells(3).Value) = 26 AndAlso CStr(first.Cells(9).Value) = "DC3262BDC7AC" AndAlso CStr(first.Cells(4).Value) = "RCU_A", "the search reply is misread")
+                     Check(CStr(first.Cells(5).Value) = "APP", "a device running its application is not shown as APP")
+                 End Sub, "26:1:DC3262BDC7AC:RCU_A", "26:2")
+    End Sub
+
+    ''' <summary>
+    ''' Upgrades one of two devices with an Intel HEX file. The run ends with the device's own CRC
+    ''' check of every block and a jump back to the application, so "升级完成" means its flash
+    ''' holds the file.
+    ''' </summary>
+    Sub UpgradeWritesFirmware()
+        RunOnBus(Sub(form, port)
+                     Dim grid = OpenAndSearch(form, port, 2)
+                     Dim target = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells(2).Value) = 2)
+                     target.Cells(1).Value = True
+                     Find(Of TextBox)(form, "Tb_HexFilePath").Text = WriteHexFile(5000)
+                     Find(Of Button)(form, "Btn_Upgrade").PerformClick()
+                     Check(WaitFor(Function() CStr(target.Cells(6).Value) = "升级完成", 60000), $"the upgrade ends at '{target.Cells(6).Value}'")
+                     Dim other = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells(2).Value) = 1)
+                     Check(other.Cells(6).Value Is Nothing, "an unselected device was upgraded")
+                     WaitFor(Function() Find(Of Button)(form, "Btn_Upgrade").Text = "升级设备", 5000)
+                 End Sub, "26:1", "26:2")
+    End Sub
+
+    ''' <summary>Writes pseudo-random firmware of the given size as Intel HEX records of 16 bytes, CRLF-ended as the parser splits on CR.</summary>
+    Private Function WriteHexFile(size As Integer) As String
+        Dim random As New Random(size)
+        Dim lines As New List(Of String)()
+        For address = 0 To size - 1 Step 16
+            Dim record As New List(Of Byte) From {CByte(Math.Min(16, size - address)), CByte(address >> 8), CByte(address And &HFF), 0}
+            For i = 1 To record(0)
+                record.Add(CByte(random.Next(256)))
+            Next
+            record.Add(CByte((256 - (record.Sum(Function(b) CInt(b)) And &HFF)) And &HFF))
+            lines.Add(":" & String.Concat(record.Select(Function(b) b.ToString("X2"))))
+        Next
+        lines.Add(":00000001FF")
+        Dim file = Path.Combine(Path.GetTempPath(), "485firmware-" & Guid.NewGuid().ToString("N") & ".hex")
+        IO.File.WriteAllText(file, String.Join(vbCrLf, lines) & vbCrLf)
+        Return file
+    End Function
 End Module
