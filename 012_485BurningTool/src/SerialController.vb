@@ -130,10 +130,13 @@ Public Class SerialController
         Next
     End Sub
     ''' <summary>
+    ''' Counts opens under Mono; a receive poller stops once a later open has started its own.
+    ''' </summary>
+    Private pollGeneration As Integer
+    ''' <summary>
     ''' These overridable hooks let a subclass replace the real SerialPort open, close, state and
     ''' byte-count calls.
     ''' </summary>
-    Private pollGeneration As Integer
     Protected Overridable Sub OpenPortCore(ByVal port As SerialPort)
         port.Open()
         ' Mono's SerialPort never raises DataReceived, so there a background loop calls the
@@ -141,7 +144,7 @@ Public Class SerialController
         If Type.GetType("Mono.Runtime") IsNot Nothing Then
             Dim generation = Interlocked.Increment(pollGeneration)
             Dim poller As New Thread(Sub()
-                                         Do While port.IsOpen AndAlso generation = pollGeneration
+                                         Do While port.IsOpen AndAlso generation = Volatile.Read(pollGeneration)
                                              Try
                                                  If port.BytesToRead > 0 Then DataReceivedHandler(port, Nothing)
                                              Catch ex As Exception When TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is IO.IOException

@@ -146,9 +146,4 @@ Public Class Bus
         Loop
         Return replies
     End Function
-
-    ''' <summary>Drops a partial frame that no more bytes have completed.</summary>
-    Public Sub DropPartial()
-        pending.Clear()
-    End Sub
 End Class

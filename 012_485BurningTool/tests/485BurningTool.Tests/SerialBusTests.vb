@@ -1,7 +1,6 @@
 ' Jobs over the serial link, run against the bootloader device stand-in (stubs/BootloaderDevice)
 ' on one end of a socat pty pair while the main window opens the other end.
 Imports System.Diagnostics
-Imports System.Reflection
 Imports _485_BurningTool
 
 Module SerialBusTests
