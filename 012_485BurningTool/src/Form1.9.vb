@@ -110,8 +110,8 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Sets the app baud rate with command &amp;HC2 and one argument. For example, the combo text
-    ''' "115200" parses in decimal to 115200 and is sent as that single value.
+    ''' Sets the app baud rate with command &amp;HC2. For example, the combo text "115200" parses in
+    ''' decimal to 115200 and is sent with the wait time 10.
     ''' </summary>
     Private Sub Button4_Click(sender As Object, e As EventArgs) Handles Button4.Click
         If IsNothing(m_CommunicationFlow.m_Transmitter) OrElse
@@ -138,7 +138,8 @@ Partial Public Class Form1
 
             Dim m_cmdconfig = New Cmdconfig({CByte(&HC2), 1, 0, 10, OutTime})
             m_cmdconfig.CmdArgs.Add(BaudRate)
-
+            ' PacketDataSetUpParameters reads a wait time after the rate: 10, as the profile upgrade sends.
+            m_cmdconfig.CmdArgs.Add(10)
             m_cmdconfig.SetProtocol(m_CommunicationFlow.m_Receiver)
             cmdlist.Add((&HC2I, m_cmdconfig))
             m_CommunicationFlow.m_Transmitter.ClearSendData()

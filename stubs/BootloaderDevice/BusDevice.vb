@@ -26,9 +26,13 @@ Public Class BusDevice
         Return device
     End Function
 
-    ''' <summary>A frame is for this device when its type and address match or are broadcast (0 or &amp;HFF).</summary>
+    ''' <summary>
+    ''' A frame is for this device when its type and address match or are broadcast (0 or &amp;HFF).
+    ''' A receiver type with the group flag (&amp;H20, the tool's AddressType.OneOctet, set for its
+    ''' broadcast searches and the group upgrade) reaches every device of the type at any address.
+    ''' </summary>
     Public Function Accepts(frame As Byte()) As Boolean
-        Return (frame(2) = DeviceType OrElse frame(2) = 0 OrElse frame(2) = &HFF) AndAlso (frame(3) = Address OrElse frame(3) = &HFF)
+        Return (frame(2) = DeviceType OrElse frame(2) = 0 OrElse frame(2) = &HFF) AndAlso (frame(3) = Address OrElse frame(3) = &HFF OrElse (frame(1) And &H20) <> 0)
     End Function
 
     ''' <summary>Carries out one command frame and returns the reply, or Nothing for an unknown command.</summary>

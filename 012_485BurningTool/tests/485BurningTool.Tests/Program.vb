@@ -26,6 +26,9 @@ Module Program
         Run("profile store refuses duplicate types and uneven blocks", AddressOf DeviceProfileTests.RefusesInvalidDocuments)
         Run("search over the serial link lists the stand-in devices", AddressOf SerialBusTests.SearchFindsDevices)
         Run("upgrade writes the firmware to the selected device", AddressOf SerialBusTests.UpgradeWritesFirmware)
+        Run("boot search lists the stand-in devices", AddressOf SerialBusTests.BootSearchFindsDevices)
+        Run("group upgrade writes the firmware to every device of the type", AddressOf SerialBusTests.GroupUpgradeWritesEveryDevice)
+        Run("advanced commands and raw hex reach the device", AddressOf SerialBusTests.AdvancedCommandsReachTheDevice)
         Run("search frame carries its length and checksum; replies are checked", AddressOf ProtocolTests.ChecksumAndHex)
         Console.WriteLine($"{failures} failed")
         Return failures

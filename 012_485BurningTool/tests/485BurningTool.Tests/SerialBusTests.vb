@@ -6,6 +6,9 @@ Imports _485_BurningTool
 Module SerialBusTests
     Private ReadOnly StubPath As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../../stubs/BootloaderDevice/bin/Debug/net48/BootloaderDevice.exe"))
 
+    ''' <summary>The stand-in's lines: each frame it receives ("RX ..") and each reply it sends ("TX ..").</summary>
+    Private deviceOutput As Concurrent.ConcurrentQueue(Of String)
+
     ''' <summary>Starts socat and the stand-in with the given devices; returns the tool's end of the pair.</summary>
     Private Function StartBus(processes As List(Of Process), ParamArray devices As String()) As String
         Dim folder = Path.Combine(Path.GetTempPath(), "485bus-" & Guid.NewGuid().ToString("N"))
@@ -13,7 +16,11 @@ Module SerialBusTests
         Dim toolEnd = Path.Combine(folder, "tool"), deviceEnd = Path.Combine(folder, "device")
         processes.Add(Process.Start(New ProcessStartInfo("socat", $"pty,raw,echo=0,link={toolEnd} pty,raw,echo=0,link={deviceEnd}") With {.UseShellExecute = False}))
         WaitFor(Function() File.Exists(toolEnd) AndAlso File.Exists(deviceEnd), 5000)
-        processes.Add(Process.Start(New ProcessStartInfo("mono", $"""{StubPath}"" {deviceEnd} {String.Join(" ", devices)}") With {.UseShellExecute = False}))
+        Dim device As New Process With {.StartInfo = New ProcessStartInfo("mono", $"""{StubPath}"" {deviceEnd} {String.Join(" ", devices)}") With {.UseShellExecute = False, .RedirectStandardOutput = True}}
+        AddHandler device.OutputDataReceived, Sub(sender, e) If e.Data IsNot Nothing Then deviceOutput.Enqueue(e.Data)
+        device.Start()
+        device.BeginOutputReadLine()
+        processes.Add(device)
         Threading.Thread.Sleep(1000)
         Return toolEnd
     End Function
@@ -32,8 +39,8 @@ Module SerialBusTests
         Return DirectCast(form.Controls.Find(name, True)(0), T)
     End Function
 
-    ''' <summary>Opens the pty, searches addresses 1 and 2 for type 26 and waits for the expected rows.</summary>
-    Private Function OpenAndSearch(form As Form1, port As String, expectedRows As Integer) As DataGridView
+    ''' <summary>Opens the pty with device type 26 and the address range 1 and 2.</summary>
+    Private Sub OpenPort(form As Form1, port As String)
         form.Show()
         Application.DoEvents()
         Find(Of ComboBox)(form, "Cbo_Port").Text = port
@@ -43,17 +50,23 @@ Module SerialBusTests
         Find(Of TextBox)(form, "Txt_stopaddr").Text = "2"
         Find(Of Button)(form, "Btn_OpenPort").PerformClick()
         Check(WaitFor(Function() Find(Of Button)(form, "Btn_OpenPort").Text = "断开串口", 3000), "the pty does not open")
-        Find(Of Button)(form, "Btn_Search").PerformClick()
+    End Sub
+
+    ''' <summary>Opens the pty, runs the search of the given button and waits for the expected rows.</summary>
+    Private Function OpenAndSearch(form As Form1, port As String, expectedRows As Integer, Optional searchButton As String = "Btn_Search") As DataGridView
+        OpenPort(form, port)
+        Find(Of Button)(form, searchButton).PerformClick()
         Dim grid = Find(Of DataGridView)(form, "DataGridView1")
-        Check(WaitFor(Function() grid.Rows.Count = expectedRows, 30000), $"search found {grid.Rows.Count} devices, not {expectedRows}")
+        Check(WaitFor(Function() grid.Rows.Count = expectedRows, 30000), $"{searchButton} found {grid.Rows.Count} devices, not {expectedRows}")
         ' Stops the search and lets the worker finish its step.
-        Find(Of Button)(form, "Btn_Search").PerformClick()
+        Find(Of Button)(form, searchButton).PerformClick()
         WaitFor(Function() False, 1000)
         Return grid
     End Function
 
     Private Sub RunOnBus(test As Action(Of Form1, String), ParamArray devices As String())
         Dim processes As New List(Of Process)()
+        deviceOutput = New Concurrent.ConcurrentQueue(Of String)()
         Try
             Dim port = StartBus(processes, devices)
             Using form As New Form1()
@@ -93,6 +106,58 @@ Module SerialBusTests
                      Check(other.Cells(6).Value Is Nothing, "an unselected device was upgraded")
                      WaitFor(Function() Find(Of Button)(form, "Btn_Upgrade").Text = "升级设备", 5000)
                  End Sub, "26:1", "26:2")
+    End Sub
+
+    ''' <summary>The boot search sends at the boot baud rate, addressed and then as a group, and lists what answers.</summary>
+    Sub BootSearchFindsDevices()
+        RunOnBus(Sub(form, port) OpenAndSearch(form, port, 2, "btn_Reload"), "26:1", "26:2")
+    End Sub
+
+    ''' <summary>
+    ''' The group upgrade broadcasts one firmware to every device of the type; each device's own
+    ''' CRC check of the written blocks (its C9 reply with status 0) shows its flash holds the file.
+    ''' </summary>
+    Sub GroupUpgradeWritesEveryDevice()
+        RunOnBus(Sub(form, port)
+                     Dim grid = OpenAndSearch(form, port, 2)
+                     For Each row As DataGridViewRow In grid.Rows
+                         row.Cells(1).Value = True
+                     Next
+                     Find(Of TextBox)(form, "Tb_HexFilePath").Text = WriteHexFile(5000)
+                     Find(Of Button)(form, "Button1").PerformClick()
+                     Check(WaitFor(Function() Find(Of Button)(form, "Button1").Text = "群组升级", 120000), "the group upgrade does not end")
+                     For Each address In {"01", "02"}
+                         Check(deviceOutput.Any(Function(line) line.StartsWith($"TX {address}-") AndAlso line.Split("-"c)(7) = "C9" AndAlso line.Split("-"c)(8) = "00"),
+                               $"device {address} did not pass its CRC check")
+                     Next
+                 End Sub, "26:1", "26:2")
+    End Sub
+
+    ''' <summary>
+    ''' The advanced panel's single commands each send one frame built from their fields, and the
+    ''' raw hex box sends its bytes unchanged; the device answers each.
+    ''' </summary>
+    Sub AdvancedCommandsReachTheDevice()
+        RunOnBus(Sub(form, port)
+                     OpenPort(form, port)
+                     Find(Of Button)(form, "AdvancedSettingsToggle").PerformClick()
+                     Application.DoEvents()
+                     Find(Of TextBox)(form, "TextBox1").Text = "10"
+                     Find(Of TextBox)(form, "TextBox2").Text = "4"
+                     Find(Of TextBox)(form, "TextBox3").Text = "1"
+                     Find(Of ComboBox)(form, "Cbo_Baud").Text = "9600"
+                     ' Read flash at &H10 for 4 bytes, jump to the bootloader, set the app baud
+                     ' rate 9600 (sent as 96) with wait time 10.
+                     For Each sent In {("ReadDevbtn", "C4-10-00-00-00-00-04"), ("Button2", "C1-01"), ("Button4", "C2-60-00-0A-00")}
+                         Find(Of Button)(form, sent.Item1).PerformClick()
+                         Check(WaitFor(Function() deviceOutput.Any(Function(line) line.StartsWith("RX 00-") AndAlso line.EndsWith(sent.Item2)), 5000),
+                               $"{sent.Item1} did not send {sent.Item2}")
+                         WaitFor(Function() False, 500)
+                     Next
+                     Find(Of TextBox)(form, "TextBox7").Text = "00 22 1A 01" & vbCrLf & "09 00 F6 C1 02"
+                     Find(Of Button)(form, "Button10").PerformClick()
+                     Check(WaitFor(Function() deviceOutput.Contains("TX 01-02-1A-00-09-00-18-C1-00"), 5000), "the raw hex frame got no answer")
+                 End Sub, "26:1")
     End Sub
 
     ''' <summary>Writes pseudo-random firmware of the given size as Intel HEX records of 16 bytes, CRLF-ended as the parser splits on CR.</summary>
