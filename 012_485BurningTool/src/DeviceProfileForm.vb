@@ -1,6 +1,8 @@
 ' The dialog that edits the device profile document: a grid bound to the profiles, and OK and
 ' Cancel. OK validates and saves to the store before it closes; a document the store refuses
 ' keeps the dialog open with the reason.
+Imports Newtonsoft.Json
+
 Public Class DeviceProfileForm
     Inherits Form
 
@@ -10,12 +12,13 @@ Public Class DeviceProfileForm
     Private ReadOnly grid As New DataGridView()
 
     Public Sub New(document As DeviceProfileDocument, storePath As String)
-        Me.document = document
+        ' Edits a copy, so a cancelled dialog leaves the caller's document as it was.
+        Me.document = JsonConvert.DeserializeObject(Of DeviceProfileDocument)(JsonConvert.SerializeObject(document))
         Me.storePath = storePath
         Text = "设备配置"
         Size = New Size(720, 420)
         StartPosition = FormStartPosition.CenterParent
-        binding.DataSource = document.Profiles
+        binding.DataSource = Me.document.Profiles
         grid.Dock = DockStyle.Fill
         grid.AutoGenerateColumns = False
         grid.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill

@@ -471,9 +471,12 @@ Partial Public Class Form1
 
         AddHandler pauseButton.Click,
             Sub(sender As Object, e As EventArgs)
-                ' Each click flips the caption between the pause and resume texts.
+                ' Each click flips the caption between the pause and resume texts, and the log
+                ' stops following its tail while the caption offers to resume.
                 pauseButton.Text = If(pauseButton.Text = "暂停滚动", "继续滚动", "暂停滚动")
+                RuningLog.PauseScrolling = pauseButton.Text = "继续滚动"
             End Sub
+        AddHandler logFilterBox.TextChanged, Sub() RuningLog.SetFilter(logFilterBox.Text)
         AddHandler exportButton.Click, Sub() ExportOutputLog()
 
         usabilityHints.SetToolTip(exportButton, "导出当前筛选后的可见日志")

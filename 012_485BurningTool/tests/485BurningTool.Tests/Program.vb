@@ -29,6 +29,10 @@ Module Program
         Run("boot search lists the stand-in devices", AddressOf SerialBusTests.BootSearchFindsDevices)
         Run("group upgrade writes the firmware to every device of the type", AddressOf SerialBusTests.GroupUpgradeWritesEveryDevice)
         Run("advanced commands and raw hex reach the device", AddressOf SerialBusTests.AdvancedCommandsReachTheDevice)
+        Run("profile editor stores changes and drops cancelled ones", AddressOf WorkspaceTests.ProfileEditorKeepsChanges)
+        Run("view commands show and hide their areas", AddressOf WorkspaceTests.ViewCommandsShowTheirAreas)
+        Run("log filter and pause", AddressOf WorkspaceTests.LogFilterAndPause)
+        Run("settings are kept between runs", AddressOf WorkspaceTests.SettingsKeptBetweenRuns)
         Run("search frame carries its length and checksum; replies are checked", AddressOf ProtocolTests.ChecksumAndHex)
         Console.WriteLine($"{failures} failed")
         Return failures
