@@ -8,8 +8,10 @@ export MONO_IOMAP=all
 export MONO_PATH="$PWD/build"
 dotnet build 012_485BurningTool/src/485BurningTool.vbproj -nologo -v q
 dotnet build 012_485BurningTool/tests/485BurningTool.Tests/485BurningTool.Tests.vbproj -nologo -v q
-# The bootloader device stand-in, and the shim that lets Mono's SerialPort open a socat pty.
+# The bootloader device and network bridge stand-ins, and the shim that lets Mono's SerialPort
+# open a socat pty.
 dotnet build stubs/BootloaderDevice/BootloaderDevice.vbproj -nologo -v q
+dotnet build stubs/UdpBridge/UdpBridge.vbproj -nologo -v q
 gcc -shared -fPIC -o stubs/ptyserial/ptyserial.so stubs/ptyserial/ptyserial.c -ldl
 for project in 0*_part/src/*.csproj; do
   dotnet build "$project" -nologo -v q

@@ -306,6 +306,7 @@ Public Class DevNetworkCommunication
         m_Serial.Connect(m_SerialComfig.TargetEndPoint)
         _receiveThread = New Thread(AddressOf UdpRecviveData)
         _receiveThread.Start()
+        Return True
     End Function
     ''' <summary>
     ''' //获取传输器
@@ -368,6 +369,7 @@ Public Class DevNetworkCommunication
                 m_SerialComfig.TargetEndPoint = New IPEndPoint(m_SerialComfig.TargetIP, m_SerialComfig.TargetPort)
             End If
         End If
+        Return True
     End Function
     ''' <summary>
     ''' 验证端口号

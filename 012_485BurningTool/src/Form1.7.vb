@@ -879,14 +879,15 @@ Partial Public Class Form1
 
 
     ''' <summary>
-    ''' On any tab change, the pass-through tab included, the flow is switched to the serial-port
-    ''' communication type and the tab strip height is set to 60; nothing happens while
-    ''' m_CommunicationFlow is Nothing.
+    ''' On a tab change the flow switches to the tab's communication type: the serial tab (0) to the
+    ''' serial port, the network tab (1) to UDP, with a taller tab strip for its fields; nothing
+    ''' happens while m_CommunicationFlow is Nothing.
     ''' </summary>
     Private Sub Tab_SerialSettings_SelectedIndexChanged(sender As Object, e As EventArgs) Handles Tab_SerialSettings.SelectedIndexChanged
         If Not m_CommunicationFlow Is Nothing Then
-            m_CommunicationFlow.ChangeCommunicationType(DataProcessing.GetEnumDescription(CommunicationFlow.CommunicationType.SerialPort), RText_OutputText)
-            Tab_SerialSettings.Height = 60
+            Dim network = Tab_SerialSettings.SelectedIndex = 1
+            m_CommunicationFlow.ChangeCommunicationType(DataProcessing.GetEnumDescription(If(network, CommunicationFlow.CommunicationType.Udp, CommunicationFlow.CommunicationType.SerialPort)), RText_OutputText)
+            Tab_SerialSettings.Height = If(network, 160, 60)
         End If
 
 

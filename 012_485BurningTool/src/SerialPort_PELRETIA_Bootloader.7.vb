@@ -11,7 +11,9 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
     Inherits PELRETIA_Bootloader
     ' 旧协议
     Public Overrides Sub NewUpgradeProcess2(Parameterlist As Parameterlist)
-        Dim deviceType As Integer
+        ' The address of the device being upgraded, taken by step 0 from addtypeli; the search steps
+        ' address their frames to it.
+        Dim deviceType As Integer = Me.m_config.ReceiverAddress
         ' Fetched once per call from the current CurrentStep. A step that changes CurrentStep
         ' keeps working on the old node until it returns, and the new node is used from the next
         ' call on.

@@ -19,6 +19,20 @@ Module Program
         If Not ok Then Throw New Exception(text)
     End Sub
 
+    Friend Function WaitFor(condition As Func(Of Boolean), milliseconds As Integer) As Boolean
+        Dim deadline = DateTime.Now.AddMilliseconds(milliseconds)
+        Do Until condition()
+            If DateTime.Now > deadline Then Return False
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+        Return True
+    End Function
+
+    Friend Function Find(Of T As Control)(form As Control, name As String) As T
+        Return DirectCast(form.Controls.Find(name, True)(0), T)
+    End Function
+
     <STAThread>
     Function Main() As Integer
         Run("main window opens and closes", AddressOf MainWindowTests.OpensAndCloses)
@@ -29,6 +43,10 @@ Module Program
         Run("boot search lists the stand-in devices", AddressOf SerialBusTests.BootSearchFindsDevices)
         Run("group upgrade writes the firmware to every device of the type", AddressOf SerialBusTests.GroupUpgradeWritesEveryDevice)
         Run("advanced commands and raw hex reach the device", AddressOf SerialBusTests.AdvancedCommandsReachTheDevice)
+        Run("search over the network link lists the bridge's devices", AddressOf NetworkBusTests.SearchFindsDevices)
+        Run("boot search over the network link", AddressOf NetworkBusTests.BootSearchFindsDevices)
+        Run("upgrade over the network link writes the selected device", AddressOf NetworkBusTests.UpgradeWritesFirmware)
+        Run("group upgrade over the network link writes every device", AddressOf NetworkBusTests.GroupUpgradeWritesEveryDevice)
         Run("profile editor stores changes and drops cancelled ones", AddressOf WorkspaceTests.ProfileEditorKeepsChanges)
         Run("view commands show and hide their areas", AddressOf WorkspaceTests.ViewCommandsShowTheirAreas)
         Run("log filter and pause", AddressOf WorkspaceTests.LogFilterAndPause)

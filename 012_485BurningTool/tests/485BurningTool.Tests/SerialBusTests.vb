@@ -25,20 +25,6 @@ Module SerialBusTests
         Return toolEnd
     End Function
 
-    Private Function WaitFor(condition As Func(Of Boolean), milliseconds As Integer) As Boolean
-        Dim deadline = DateTime.Now.AddMilliseconds(milliseconds)
-        Do Until condition()
-            If DateTime.Now > deadline Then Return False
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        Loop
-        Return True
-    End Function
-
-    Private Function Find(Of T As Control)(form As Form, name As String) As T
-        Return DirectCast(form.Controls.Find(name, True)(0), T)
-    End Function
-
     ''' <summary>Opens the pty with device type 26 and the address range 1 and 2.</summary>
     Private Sub OpenPort(form As Form1, port As String)
         form.Show()
@@ -161,7 +147,7 @@ Module SerialBusTests
     End Sub
 
     ''' <summary>Writes pseudo-random firmware of the given size as Intel HEX records of 16 bytes, CRLF-ended as the parser splits on CR.</summary>
-    Private Function WriteHexFile(size As Integer) As String
+    Friend Function WriteHexFile(size As Integer) As String
         Dim random As New Random(size)
         Dim lines As New List(Of String)()
         For address = 0 To size - 1 Step 16

@@ -3,9 +3,6 @@
 Imports _485_BurningTool
 
 Module WorkspaceTests
-    Private Function Find(Of T As Control)(form As Control, name As String) As T
-        Return DirectCast(form.Controls.Find(name, True)(0), T)
-    End Function
 
     ''' <summary>A control or menu item by its field name in the form, for those the designer leaves unnamed.</summary>
     Private Function Member(Of T)(form As Form1, name As String) As T
@@ -23,14 +20,6 @@ Module WorkspaceTests
                 form.Close()
             End Try
         End Using
-    End Sub
-
-    Private Sub Pump(milliseconds As Integer)
-        Dim deadline = DateTime.Now.AddMilliseconds(milliseconds)
-        Do While DateTime.Now < deadline
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        Loop
     End Sub
 
     ''' <summary>Clicks the profile button; once the editor is open, edits its profiles and presses the named button.</summary>
@@ -67,14 +56,14 @@ Module WorkspaceTests
                                       End Sub, "确定")
                    Dim stored = DeviceProfileStore.Load(Nothing)
                    Check(stored.Profiles.Count = 2 AndAlso stored.Profiles(0).DataLength = 512 AndAlso stored.Profiles(1).DeviceType = 27, "the editor's changes are not stored")
-                   Pump(500)
+                   WaitFor(Function() False, 500)
                    Check(Find(Of TextBox)(form, "txt_cdataleng").Text = "512", "the selected device does not show its changed profile")
 
                    EditProfiles(form, Sub(profiles) profiles.RemoveAt(1), "确定")
                    Check(DeviceProfileStore.Load(Nothing).Profiles.Count = 1, "a removed profile is still stored")
 
                    EditProfiles(form, Sub(profiles) DirectCast(profiles(0), DeviceProfile).DataLength = 128, "取消")
-                   Pump(500)
+                   WaitFor(Function() False, 500)
                    Check(DeviceProfileStore.Load(Nothing).Profiles(0).DataLength = 512, "a cancelled edit is stored")
                    Check(Find(Of TextBox)(form, "txt_cdataleng").Text = "512", "a cancelled edit is shown")
                End Sub)
@@ -122,22 +111,22 @@ Module WorkspaceTests
                    For Each line In {"alpha one", "beta two", "alpha three"}
                        RuningLog.OutputLogsToTheControl(log, New RuningLogConfig(line, Drawing.Color.Black), 1)
                    Next
-                   Pump(300)
+                   WaitFor(Function() False, 300)
                    Find(Of TextBox)(form, "LogFilter").Text = "alpha"
-                   Pump(300)
+                   WaitFor(Function() False, 300)
                    Check(log.Text.Contains("alpha three") AndAlso Not log.Text.Contains("beta"), "the filter keeps other lines")
                    Find(Of TextBox)(form, "LogFilter").Text = ""
-                   Pump(300)
+                   WaitFor(Function() False, 300)
                    Check(log.Text.Contains("beta two"), "clearing the filter does not bring the lines back")
 
                    Find(Of Button)(form, "PauseLogScroll").PerformClick()
                    log.Select(0, 0)
                    RuningLog.OutputLogsToTheControl(log, New RuningLogConfig("gamma", Drawing.Color.Black), 1)
-                   Pump(300)
+                   WaitFor(Function() False, 300)
                    Check(log.Text.Contains("gamma") AndAlso log.SelectionStart = 0, "a paused log jumps to new text")
                    Find(Of Button)(form, "PauseLogScroll").PerformClick()
                    RuningLog.OutputLogsToTheControl(log, New RuningLogConfig("delta", Drawing.Color.Black), 1)
-                   Pump(300)
+                   WaitFor(Function() False, 300)
                    Check(log.SelectionStart = log.TextLength, "a resumed log does not follow new text")
                End Sub)
     End Sub

@@ -1,0 +1,105 @@
+' Jobs over the network link, run against the UDP bridge stand-in (stubs/UdpBridge), which serves
+' the same bus devices as the serial stand-in on 127.0.0.1.
+Imports System.Diagnostics
+Imports System.Net
+Imports System.Net.Sockets
+Imports _485_BurningTool
+
+Module NetworkBusTests
+    Private ReadOnly BridgePath As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../../stubs/UdpBridge/bin/Debug/net48/UdpBridge.exe"))
+
+    ''' <summary>The bridge's lines: each frame it receives and sends, bus frames included.</summary>
+    Private bridgeOutput As Concurrent.ConcurrentQueue(Of String)
+
+    Private Function FreePort() As Integer
+        Using probe As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            Return DirectCast(probe.Client.LocalEndPoint, IPEndPoint).Port
+        End Using
+    End Function
+
+    ''' <summary>Starts the bridge with the given devices, opens the network tab pointed at it, and runs the test.</summary>
+    Private Sub RunOnBridge(test As Action(Of Form1), ParamArray devices As String())
+        Dim bridgePort = FreePort()
+        bridgeOutput = New Concurrent.ConcurrentQueue(Of String)()
+        Dim bridge As New Process With {.StartInfo = New ProcessStartInfo("mono", $"""{BridgePath}"" {bridgePort} {String.Join(" ", devices)}") With {.UseShellExecute = False, .RedirectStandardOutput = True}}
+        AddHandler bridge.OutputDataReceived, Sub(sender, e) If e.Data IsNot Nothing Then bridgeOutput.Enqueue(e.Data)
+        bridge.Start()
+        bridge.BeginOutputReadLine()
+        Try
+            Threading.Thread.Sleep(1000)
+            Using form As New Form1()
+                Try
+                    form.Show()
+                    Application.DoEvents()
+                    Find(Of TabControl)(form, "Tab_SerialSettings").SelectedIndex = 1
+                    Find(Of ComboBox)(form, "CboLocalIp").Text = "127.0.0.1"
+                    Find(Of NumericUpDown)(form, "NudLocalPort").Value = FreePort()
+                    Find(Of ComboBox)(form, "CboLongIP").Text = "127.0.0.1"
+                    Find(Of NumericUpDown)(form, "NudRemotePort").Value = bridgePort
+                    ' Device type and address range are hexadecimal: type 1A is 26, addresses 1 and 2.
+                    Find(Of TextBox)(form, "l_DeviceType").Text = "1A"
+                    Find(Of TextBox)(form, "Txt_startaddr").Text = "1"
+                    Find(Of TextBox)(form, "Txt_stopaddr").Text = "2"
+                    Find(Of Button)(form, "Btn_OpenPort").PerformClick()
+                    Check(WaitFor(Function() Find(Of Button)(form, "Btn_OpenPort").Text = "断开串口", 3000), "the network link does not open")
+                    test(form)
+                Finally
+                    Find(Of TabControl)(form, "Tab_SerialSettings").SelectedIndex = 0
+                    form.Close()
+                End Try
+            End Using
+        Finally
+            If Not bridge.HasExited Then bridge.Kill()
+        End Try
+    End Sub
+
+    ''' <summary>Runs the search of the given button and waits for the expected rows.</summary>
+    Private Function Search(form As Form1, expectedRows As Integer, Optional searchButton As String = "Btn_Search") As DataGridView
+        Find(Of Button)(form, searchButton).PerformClick()
+        Dim grid = Find(Of DataGridView)(form, "DataGridView1")
+        Check(WaitFor(Function() grid.Rows.Count = expectedRows, 30000), $"{searchButton} found {grid.Rows.Count} devices, not {expectedRows}")
+        Find(Of Button)(form, searchButton).PerformClick()
+        WaitFor(Function() False, 1000)
+        Return grid
+    End Function
+
+    Sub SearchFindsDevices()
+        RunOnBridge(Sub(form) Search(form, 2), "26:1", "26:2")
+    End Sub
+
+    Sub BootSearchFindsDevices()
+        RunOnBridge(Sub(form) Search(form, 2, "btn_Reload"), "26:1", "26:2")
+    End Sub
+
+    ''' <summary>Upgrades one of two devices; "升级完成" follows the device's own CRC check of every block.</summary>
+    Sub UpgradeWritesFirmware()
+        RunOnBridge(Sub(form)
+                        Dim grid = Search(form, 2)
+                        Dim target = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells(2).Value) = 2)
+                        target.Cells(1).Value = True
+                        Find(Of TextBox)(form, "Tb_HexFilePath").Text = SerialBusTests.WriteHexFile(5000)
+                        Find(Of Button)(form, "Btn_Upgrade").PerformClick()
+                        Check(WaitFor(Function() CStr(target.Cells(6).Value) = "升级完成", 60000), $"the upgrade ends at '{target.Cells(6).Value}'")
+                    End Sub, "26:1", "26:2")
+    End Sub
+
+    ''' <summary>
+    ''' The group upgrade through the bridge reaches every device of the type; each device's own
+    ''' CRC check of the written blocks (its C9 reply with status 0) shows its flash holds the file.
+    ''' </summary>
+    Sub GroupUpgradeWritesEveryDevice()
+        RunOnBridge(Sub(form)
+                        Dim grid = Search(form, 2)
+                        For Each row As DataGridViewRow In grid.Rows
+                            row.Cells(1).Value = True
+                        Next
+                        Find(Of TextBox)(form, "Tb_HexFilePath").Text = SerialBusTests.WriteHexFile(5000)
+                        Find(Of Button)(form, "Button1").PerformClick()
+                        Check(WaitFor(Function() Find(Of Button)(form, "Button1").Text = "群组升级", 120000), "the group upgrade does not end")
+                        For Each address In {"01", "02"}
+                            Check(bridgeOutput.Any(Function(line) line.StartsWith($"TX {address}-") AndAlso line.Split("-"c)(7) = "C9" AndAlso line.Split("-"c)(8) = "00"),
+                                  $"device {address} did not pass its CRC check")
+                        Next
+                    End Sub, "26:1", "26:2")
+    End Sub
+End Module
