@@ -27,7 +27,8 @@ run() {
 
 # Checks that pass on Mono today; the others are listed in the README.
 for check in 001_part/src/bin/Debug/net48/ResponsiveLayoutChecks.exe \
-             006_part/src/bin/Debug/net48/LogAuditChecks.exe; do
+             006_part/src/bin/Debug/net48/LogAuditChecks.exe \
+             010_part/src/bin/Debug/net48/Checks.exe; do
   run "$check"
 done
 

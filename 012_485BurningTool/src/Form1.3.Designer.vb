@@ -122,6 +122,9 @@ Partial Class Form1
         AddToTable(networkLayout, 2, LblIP, CboLocalIp, LbllongPort1, NudLocalPort, LblLongIP, CboLongIP, LblPort1, NudRemotePort, Label17, Throughport, Label20, TransmissionDuration, Label18, NudTimeOut1)
         TabPage3.Text = "串口"
         TabPage4.Text = "网络"
+        ' The network fields are taller than the tab strip gives them, so the page scrolls.
+        networkLayout.Dock = DockStyle.Top
+        TabPage4.AutoScroll = True
         TabPage4.Controls.Add(networkLayout)
         Tab_SerialSettings.TabPages.AddRange(New TabPage() {TabPage3, TabPage4})
         Tab_SerialSettings.Dock = DockStyle.Top
@@ -211,10 +214,13 @@ Partial Class Form1
         AddToTable(OtherOperationsLayout, 1, DeviceActions, OperationScopeHint)
         OtherOperationsGroup.Text = "其它操作"
         For Each card In {(GroupBox3, SendSettingsLayout), (GroupBox4, ReadSettingsLayout), (GroupBox5, JumpSettingsLayout), (GroupBox6, VerifySettingsLayout), (OtherOperationsGroup, OtherOperationsLayout)}
-            card.Item2.Dock = DockStyle.Fill
+            ' The table docks to the top so the card's auto size follows the table's rows; a
+            ' filling table would feed the card's size back into its own and keep growing.
+            card.Item2.Dock = DockStyle.Top
             card.Item1.Controls.Add(card.Item2)
             card.Item1.Dock = DockStyle.Fill
             card.Item1.AutoSize = True
+            card.Item1.AutoSizeMode = AutoSizeMode.GrowAndShrink
         Next
         AddToTable(AdvancedSettingsLayout, 1, GroupBox3, GroupBox4, GroupBox5, GroupBox6, OtherOperationsGroup)
         AdvancedSettingsLayout.Dock = DockStyle.Top
@@ -279,6 +285,8 @@ Partial Class Form1
         DataGridView1.AllowUserToAddRows = False
         DataGridView1.RowHeadersVisible = False
         DataGridView1.Dock = DockStyle.Fill
+        ' The select-all box sits over the header of the check column (PositionDeviceSelector).
+        DataGridView1.Controls.Add(Chk_UpgradeAllSel)
         splitContainer2.Panel2.Controls.Add(DataGridView1)
         splitContainer1.Panel1.Controls.Add(splitContainer2)
         splitContainer1.Panel1.Controls.Add(DeviceStatusStrip)
@@ -324,6 +332,11 @@ Partial Class Form1
         splitContainer1.Dock = DockStyle.Fill
         SplitContainer6.Panel2.Controls.Add(splitContainer1)
         SplitContainer6.Dock = DockStyle.Fill
+        ' The sidebar keeps its width when the window resizes; ConfigureBalancedLayout unlocks
+        ' both dividers for dragging once the layout is built.
+        SplitContainer6.FixedPanel = FixedPanel.Panel1
+        SplitContainer6.IsSplitterFixed = True
+        splitContainer1.IsSplitterFixed = True
 
         ' The fill area is added first so that it docks last, inside the menu and the bars.
         Me.Controls.Add(SplitContainer6)

@@ -109,6 +109,14 @@ Partial Public Class Form1
         MyBase.WndProc(message)
     End Sub
 
+    ''' <summary>
+    ''' Holds a resize from code to MinimumSize, as Windows Forms does; Mono's Form applies the
+    ''' minimum only to user drags.
+    ''' </summary>
+    Protected Overrides Sub SetBoundsCore(x As Integer, y As Integer, width As Integer, height As Integer, specified As BoundsSpecified)
+        MyBase.SetBoundsCore(x, y, Math.Max(width, MinimumSize.Width), Math.Max(height, MinimumSize.Height), specified)
+    End Sub
+
     Protected Overrides Sub OnResize(e As EventArgs)
         MyBase.OnResize(e)
         ' Acts only during a drag with both columns visible. adjustingColumns blocks re-entry
