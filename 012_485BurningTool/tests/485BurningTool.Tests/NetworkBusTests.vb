@@ -73,14 +73,7 @@ Module NetworkBusTests
 
     ''' <summary>Upgrades one of two devices; "升级完成" follows the device's own CRC check of every block.</summary>
     Sub UpgradeWritesFirmware()
-        RunOnBridge(Sub(form)
-                        Dim grid = Search(form, 2)
-                        Dim target = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells(2).Value) = 2)
-                        target.Cells(1).Value = True
-                        Find(Of TextBox)(form, "Tb_HexFilePath").Text = SerialBusTests.WriteHexFile(5000)
-                        Find(Of Button)(form, "Btn_Upgrade").PerformClick()
-                        Check(WaitFor(Function() CStr(target.Cells(6).Value) = "升级完成", 60000), $"the upgrade ends at '{target.Cells(6).Value}'")
-                    End Sub, "26:1", "26:2")
+        RunOnBridge(Sub(form) SerialBusTests.UpgradeAndCheck(form, Search(form, 2)), "26:1", "26:2")
     End Sub
 
     ''' <summary>
@@ -88,18 +81,6 @@ Module NetworkBusTests
     ''' CRC check of the written blocks (its C9 reply with status 0) shows its flash holds the file.
     ''' </summary>
     Sub GroupUpgradeWritesEveryDevice()
-        RunOnBridge(Sub(form)
-                        Dim grid = Search(form, 2)
-                        For Each row As DataGridViewRow In grid.Rows
-                            row.Cells(1).Value = True
-                        Next
-                        Find(Of TextBox)(form, "Tb_HexFilePath").Text = SerialBusTests.WriteHexFile(5000)
-                        Find(Of Button)(form, "Button1").PerformClick()
-                        Check(WaitFor(Function() Find(Of Button)(form, "Button1").Text = "群组升级", 120000), "the group upgrade does not end")
-                        For Each address In {"01", "02"}
-                            Check(bridgeOutput.Any(Function(line) line.StartsWith($"TX {address}-") AndAlso line.Split("-"c)(7) = "C9" AndAlso line.Split("-"c)(8) = "00"),
-                                  $"device {address} did not pass its CRC check")
-                        Next
-                    End Sub, "26:1", "26:2")
+        RunOnBridge(Sub(form) SerialBusTests.GroupUpgradeAndCheck(form, Search(form, 2), bridgeOutput), "26:1", "26:2")
     End Sub
 End Module

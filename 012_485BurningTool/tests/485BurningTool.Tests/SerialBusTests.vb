@@ -81,17 +81,19 @@ Module SerialBusTests
     ''' holds the file.
     ''' </summary>
     Sub UpgradeWritesFirmware()
-        RunOnBus(Sub(form, port)
-                     Dim grid = OpenAndSearch(form, port, 2)
-                     Dim target = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells(2).Value) = 2)
-                     target.Cells(1).Value = True
-                     Find(Of TextBox)(form, "Tb_HexFilePath").Text = WriteHexFile(5000)
-                     Find(Of Button)(form, "Btn_Upgrade").PerformClick()
-                     Check(WaitFor(Function() CStr(target.Cells(6).Value) = "升级完成", 60000), $"the upgrade ends at '{target.Cells(6).Value}'")
-                     Dim other = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells(2).Value) = 1)
-                     Check(other.Cells(6).Value Is Nothing, "an unselected device was upgraded")
-                     WaitFor(Function() Find(Of Button)(form, "Btn_Upgrade").Text = "升级设备", 5000)
-                 End Sub, "26:1", "26:2")
+        RunOnBus(Sub(form, port) UpgradeAndCheck(form, OpenAndSearch(form, port, 2)), "26:1", "26:2")
+    End Sub
+
+    ''' <summary>Upgrades the device at address 2 of the two listed and checks that only it ends "升级完成".</summary>
+    Friend Sub UpgradeAndCheck(form As Form1, grid As DataGridView)
+        Dim target = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells(2).Value) = 2)
+        target.Cells(1).Value = True
+        Find(Of TextBox)(form, "Tb_HexFilePath").Text = WriteHexFile(5000)
+        Find(Of Button)(form, "Btn_Upgrade").PerformClick()
+        Check(WaitFor(Function() CStr(target.Cells(6).Value) = "升级完成", 60000), $"the upgrade ends at '{target.Cells(6).Value}'")
+        Dim other = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells(2).Value) = 1)
+        Check(other.Cells(6).Value Is Nothing, "an unselected device was upgraded")
+        WaitFor(Function() Find(Of Button)(form, "Btn_Upgrade").Text = "升级设备", 5000)
     End Sub
 
     ''' <summary>The boot search sends at the boot baud rate, addressed and then as a group, and lists what answers.</summary>
@@ -104,19 +106,24 @@ Module SerialBusTests
     ''' CRC check of the written blocks (its C9 reply with status 0) shows its flash holds the file.
     ''' </summary>
     Sub GroupUpgradeWritesEveryDevice()
-        RunOnBus(Sub(form, port)
-                     Dim grid = OpenAndSearch(form, port, 2)
-                     For Each row As DataGridViewRow In grid.Rows
-                         row.Cells(1).Value = True
-                     Next
-                     Find(Of TextBox)(form, "Tb_HexFilePath").Text = WriteHexFile(5000)
-                     Find(Of Button)(form, "Button1").PerformClick()
-                     Check(WaitFor(Function() Find(Of Button)(form, "Button1").Text = "群组升级", 120000), "the group upgrade does not end")
-                     For Each address In {"01", "02"}
-                         Check(deviceOutput.Any(Function(line) line.StartsWith($"TX {address}-") AndAlso line.Split("-"c)(7) = "C9" AndAlso line.Split("-"c)(8) = "00"),
-                               $"device {address} did not pass its CRC check")
-                     Next
-                 End Sub, "26:1", "26:2")
+        RunOnBus(Sub(form, port) GroupUpgradeAndCheck(form, OpenAndSearch(form, port, 2), deviceOutput), "26:1", "26:2")
+    End Sub
+
+    ''' <summary>
+    ''' Ticks every row and runs the group upgrade; then each device at address 1 and 2 must have
+    ''' answered its CRC check with status 0, as the stand-in's reply lines ("TX ..") show.
+    ''' </summary>
+    Friend Sub GroupUpgradeAndCheck(form As Form1, grid As DataGridView, standInLines As IEnumerable(Of String))
+        For Each row As DataGridViewRow In grid.Rows
+            row.Cells(1).Value = True
+        Next
+        Find(Of TextBox)(form, "Tb_HexFilePath").Text = WriteHexFile(5000)
+        Find(Of Button)(form, "Button1").PerformClick()
+        Check(WaitFor(Function() Find(Of Button)(form, "Button1").Text = "群组升级", 120000), "the group upgrade does not end")
+        For Each address In {"01", "02"}
+            Check(standInLines.Any(Function(line) line.StartsWith($"TX {address}-") AndAlso line.Split("-"c)(7) = "C9" AndAlso line.Split("-"c)(8) = "00"),
+                  $"device {address} did not pass its CRC check")
+        Next
     End Sub
 
     ''' <summary>
@@ -147,7 +154,7 @@ Module SerialBusTests
     End Sub
 
     ''' <summary>Writes pseudo-random firmware of the given size as Intel HEX records of 16 bytes, CRLF-ended as the parser splits on CR.</summary>
-    Friend Function WriteHexFile(size As Integer) As String
+    Private Function WriteHexFile(size As Integer) As String
         Dim random As New Random(size)
         Dim lines As New List(Of String)()
         For address = 0 To size - 1 Step 16
