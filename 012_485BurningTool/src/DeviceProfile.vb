@@ -25,9 +25,9 @@ Public Class DeviceProfileStore
     Public Shared ReadOnly FilePath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DeviceProfiles.json")
 
     ''' <summary>
-    ''' A path of Nothing reads FilePath. A missing file is created with the RCU default (type 26, 1024-byte
-    ''' packets in 4096-byte blocks); a file that cannot be read or parsed throws, so it is never
-    ''' overwritten by a default.
+    ''' A path of Nothing reads FilePath. A missing file is created with the RCU default (type 26,
+    ''' 1024-byte packets in 4096-byte blocks); a file that cannot be read or parsed throws, so it is
+    ''' never overwritten by a default.
     ''' </summary>
     Public Shared Function Load(path As String) As DeviceProfileDocument
         If path Is Nothing Then path = FilePath
