@@ -21,10 +21,7 @@ Module NetworkBusTests
     Private Sub RunOnBridge(test As Action(Of Form1), ParamArray devices As String())
         Dim bridgePort = FreePort()
         bridgeOutput = New Concurrent.ConcurrentQueue(Of String)()
-        Dim bridge As New Process With {.StartInfo = New ProcessStartInfo("mono", $"""{BridgePath}"" {bridgePort} {String.Join(" ", devices)}") With {.UseShellExecute = False, .RedirectStandardOutput = True}}
-        AddHandler bridge.OutputDataReceived, Sub(sender, e) If e.Data IsNot Nothing Then bridgeOutput.Enqueue(e.Data)
-        bridge.Start()
-        bridge.BeginOutputReadLine()
+        Dim bridge = SerialBusTests.StartStandIn(BridgePath, $"{bridgePort} {String.Join(" ", devices)}", bridgeOutput)
         Try
             Threading.Thread.Sleep(1000)
             Using form As New Form1()
@@ -36,12 +33,7 @@ Module NetworkBusTests
                     Find(Of NumericUpDown)(form, "NudLocalPort").Value = FreePort()
                     Find(Of ComboBox)(form, "CboLongIP").Text = "127.0.0.1"
                     Find(Of NumericUpDown)(form, "NudRemotePort").Value = bridgePort
-                    ' Device type and address range are hexadecimal: type 1A is 26, addresses 1 and 2.
-                    Find(Of TextBox)(form, "l_DeviceType").Text = "1A"
-                    Find(Of TextBox)(form, "Txt_startaddr").Text = "1"
-                    Find(Of TextBox)(form, "Txt_stopaddr").Text = "2"
-                    Find(Of Button)(form, "Btn_OpenPort").PerformClick()
-                    Check(WaitFor(Function() Find(Of Button)(form, "Btn_OpenPort").Text = "断开串口", 3000), "the network link does not open")
+                    SerialBusTests.OpenWithRange(form, "the network link")
                     test(form)
                 Finally
                     Find(Of TabControl)(form, "Tab_SerialSettings").SelectedIndex = 0

@@ -16,13 +16,18 @@ Module SerialBusTests
         Dim toolEnd = Path.Combine(folder, "tool"), deviceEnd = Path.Combine(folder, "device")
         processes.Add(Process.Start(New ProcessStartInfo("socat", $"pty,raw,echo=0,link={toolEnd} pty,raw,echo=0,link={deviceEnd}") With {.UseShellExecute = False}))
         WaitFor(Function() File.Exists(toolEnd) AndAlso File.Exists(deviceEnd), 5000)
-        Dim device As New Process With {.StartInfo = New ProcessStartInfo("mono", $"""{StubPath}"" {deviceEnd} {String.Join(" ", devices)}") With {.UseShellExecute = False, .RedirectStandardOutput = True}}
-        AddHandler device.OutputDataReceived, Sub(sender, e) If e.Data IsNot Nothing Then deviceOutput.Enqueue(e.Data)
-        device.Start()
-        device.BeginOutputReadLine()
-        processes.Add(device)
+        processes.Add(StartStandIn(StubPath, $"{deviceEnd} {String.Join(" ", devices)}", deviceOutput))
         Threading.Thread.Sleep(1000)
         Return toolEnd
+    End Function
+
+    ''' <summary>Starts a stand-in under Mono, collecting each line it prints.</summary>
+    Friend Function StartStandIn(program As String, arguments As String, lines As Concurrent.ConcurrentQueue(Of String)) As Process
+        Dim standIn As New Process With {.StartInfo = New ProcessStartInfo("mono", $"""{program}"" {arguments}") With {.UseShellExecute = False, .RedirectStandardOutput = True}}
+        AddHandler standIn.OutputDataReceived, Sub(sender, e) If e.Data IsNot Nothing Then lines.Enqueue(e.Data)
+        standIn.Start()
+        standIn.BeginOutputReadLine()
+        Return standIn
     End Function
 
     ''' <summary>Opens the pty with device type 26 and the address range 1 and 2.</summary>
@@ -30,12 +35,17 @@ Module SerialBusTests
         form.Show()
         Application.DoEvents()
         Find(Of ComboBox)(form, "Cbo_Port").Text = port
+        OpenWithRange(form, "the pty")
+    End Sub
+
+    ''' <summary>Sets device type 26 and the address range 1 and 2, then opens the chosen link.</summary>
+    Friend Sub OpenWithRange(form As Form1, link As String)
         ' Device type and address range are hexadecimal: type 1A is 26, addresses 1 and 2.
         Find(Of TextBox)(form, "l_DeviceType").Text = "1A"
         Find(Of TextBox)(form, "Txt_startaddr").Text = "1"
         Find(Of TextBox)(form, "Txt_stopaddr").Text = "2"
         Find(Of Button)(form, "Btn_OpenPort").PerformClick()
-        Check(WaitFor(Function() Find(Of Button)(form, "Btn_OpenPort").Text = "断开串口", 3000), "the pty does not open")
+        Check(WaitFor(Function() Find(Of Button)(form, "Btn_OpenPort").Text = "断开串口", 3000), $"{link} does not open")
     End Sub
 
     ''' <summary>Opens the pty, runs the search of the given button and waits for the expected rows.</summary>
