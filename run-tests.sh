@@ -32,6 +32,11 @@ for check in 001_part/src/bin/Debug/net48/ResponsiveLayoutChecks.exe \
   run "$check"
 done
 
+# LayoutSnapshot writes the main window's controls to obj/layout-snapshot.json.
+rm -f obj/layout-snapshot.json
+run 014_part/src/bin/Debug/net48/LayoutSnapshot.exe
+[ -s obj/layout-snapshot.json ]
+
 # WorkspacePreview shows the window until it is closed: it passes if it is still up after 20 s.
 echo "== WorkspacePreview"
 status=0

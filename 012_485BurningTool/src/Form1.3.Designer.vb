@@ -209,7 +209,7 @@ Partial Class Form1
         DeviceActions.Controls.AddRange(New Control() {Button5, Button6, Button4})
         DeviceActions.AutoSize = True
         DeviceActions.Dock = DockStyle.Fill
-        OperationScopeHint.Text = "对当前选中设备执行"
+        OperationScopeHint.Text = "对通信参数中起始地址的设备执行"
         OperationScopeHint.AutoSize = True
         AddToTable(OtherOperationsLayout, 1, DeviceActions, OperationScopeHint)
         OtherOperationsGroup.Text = "其它操作"

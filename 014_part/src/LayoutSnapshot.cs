@@ -96,7 +96,9 @@ class LayoutSnapshot
             var props = new Dictionary<string, object>();
             foreach (string n in new[] { "Text", "Size", "Location", "Dock", "Anchor", "AutoSize", "AutoSizeMode", "Margin", "Padding", "Font", "MinimumSize", "MaximumSize", "Visible", "Enabled", "ReadOnly", "Multiline", "AcceptsReturn", "WordWrap", "ScrollBars", "AccessibleName", "ThreeState", "AutoCheck", "CheckAlign", "TabStop", "DropDownStyle", "MaxLength", "ColumnCount", "RowCount", "Orientation", "FixedPanel", "SplitterWidth", "IsSplitterFixed", "Panel1MinSize", "Panel2MinSize", "SplitterDistance", "AutoScroll", "SizingGrip" })
             {
-                PropertyInfo p = c.GetType().GetProperty(n);
+                // A property that hides its base's (TabControl.Padding) resolves to the most
+                // derived declaration, which GetProperties lists first.
+                PropertyInfo p = c.GetType().GetProperties().FirstOrDefault(x => x.Name == n);
                 // Only properties that exist on the control's type and are writable get recorded,
                 // so each record holds just the ones that apply.
                 if (p != null && p.CanWrite) props[n] = Val(p.GetValue(c, null));
