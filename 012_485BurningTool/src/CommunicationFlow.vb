@@ -94,6 +94,14 @@ Public MustInherit Class CommunicationFlow
         Parameterlist.CommunicationTypeIndex = m_Transmitter.CommunicationTypeindex
         m_Parameterlist = Parameterlist
         m_Receiver.m_Transmitter.ClearSendData()
+        ' A worker that has already seen the flag cleared is about to end, so it is waited for and
+        ' StartThread then starts a fresh one. The wait is bounded because a worker still inside
+        ' Runing may be waiting on this thread through ResetButton; it then sees the raised flag
+        ' and carries on with the new job.
+        If Not m_RunThreadFlag AndAlso m_RunThread IsNot Nothing _
+            AndAlso m_RunThread IsNot Thread.CurrentThread Then
+            m_RunThread.Join(100)
+        End If
         SetThreadFlag(True)
         StartThread()
     End Sub
@@ -104,7 +112,7 @@ Public MustInherit Class CommunicationFlow
     Public Function GetRuningNode() As Boolean
 
         If m_Parameterlist.EnableFlag Then
-            Return False
+            Return True
         End If
     End Function
 
