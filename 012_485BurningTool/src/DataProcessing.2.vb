@@ -100,6 +100,7 @@ Public Class DataProcessing
         Dim FileStream = New FileStream(filepath, FileMode.Open, FileAccess.Read, FileShare.Read)
         FileByteArray = New Byte(FileStream.Length - 1) {}
         FileStream.Read(FileByteArray, 0, FileByteArray.Length)
+        FileStream.Close()
         Dim md5Provider = MD5.Create()
         Dim hash = md5Provider.ComputeHash(FileByteArray)
         Return hash
@@ -111,6 +112,7 @@ Public Class DataProcessing
         Dim FileStream = New FileStream(filepath, FileMode.Open, FileAccess.Read, FileShare.Read)
         FileByteArray = New Byte(FileStream.Length - 1) {}
         FileStream.Read(FileByteArray, 0, FileByteArray.Length)
+        FileStream.Close()
         Dim md5Provider = MD5.Create()
         Dim hash = md5Provider.ComputeHash(FileByteArray)
 
