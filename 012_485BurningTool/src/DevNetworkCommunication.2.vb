@@ -68,7 +68,9 @@ Public Class DevNetworkCommunication
 
     Public Overrides Sub ClearSendData()
         If IsNothing(m_ReceiveQueue) Then Return
-        m_ReceiveQueue.Clear()
+        SyncLock m_ReceiveQueue
+            m_ReceiveQueue.Clear()
+        End SyncLock
     End Sub
 
     Public Overrides Sub ClearReadData()
@@ -87,10 +89,11 @@ Public Class DevNetworkCommunication
         ' Holds 1025 bytes; a larger datagram makes ReceiveFrom throw, which ends the loop.
         Dim recvBuffer(1024) As Byte
         Dim recvBufferlen As Integer
+        Dim sock As Socket = m_Serial
 
-        Do While m_Serial.IsBound
+        Do While sock IsNot Nothing AndAlso sock.IsBound
             Try
-                recvBufferlen = m_Serial.ReceiveFrom(recvBuffer, m_SerialComfig.TargetEndPoint)
+                recvBufferlen = sock.ReceiveFrom(recvBuffer, m_SerialComfig.TargetEndPoint)
                 ReDim recvByteLen(recvBufferlen - 1)
                 Array.Copy(recvBuffer, recvByteLen, recvBufferlen)
                 RuningLog.OutputLogsToTheControl(m_Control, New RuningLogConfig($"RX:{DataProcessing.ByteToString2(recvByteLen)}", Color.Blue), 1)
@@ -176,9 +179,10 @@ Public Class DevNetworkCommunication
                 Dim cmddata As Cmdconfig
                 Dim readlivebuff(length - 17 - 1) As Byte
                 Array.Copy(dataBuff, 15, readlivebuff, 0, readlivebuff.Length)
+                SyncLock m_ReceiveQueue
                 For index = 0 To qcount - 1             '从尾部遍历队列
                     ' Skips indexes past the current count, because the queue can be cleared by
-                    ' ClearSendData while this loop runs.
+                    ' ClearSendData after qcount is read.
                     If qcount - 1 - index >= m_ReceiveQueue.Count Then Continue For
                     cmddata = m_ReceiveQueue(qcount - 1 - index)
                     If dataBuff(15) = 2 Then
@@ -190,6 +194,7 @@ Public Class DevNetworkCommunication
                         cmddata.OtherProtocol.UDP_QUERY_HOST_CURRENT_MODE_COMMAND_REPLY_RESULT = dataBuff(16)
                     End If
                 Next
+                End SyncLock
             ' The payload starts at offset 17 and ends before the CRC: a 25-byte frame gives 6
             ' bytes, from 17 to 22. Each queued command's protocol parses it, newest first.
             Case 113
@@ -259,6 +264,7 @@ Public Class DevNetworkCommunication
         m_Serial.Connect(m_SerialComfig.TargetEndPoint)
         _receiveThread = New Threading.Thread(AddressOf UdpRecviveData)
         _receiveThread.Start()
+        Return True
     End Function
 
     '获取发送器状态，成功返回true, 失败返回false
@@ -315,7 +321,7 @@ Public Class DevNetworkCommunication
         Else
             m_SerialComfig.TargetEndPoint = New IPEndPoint(m_SerialComfig.TargetIP, m_SerialComfig.TargetPort)
         End If
-
+        Return Not (IsNothing(m_SerialComfig.LocalIP) OrElse IsNothing(m_SerialComfig.TargetIP))
     End Function
 
     Private Function IsPort(port As String) As Boolean
