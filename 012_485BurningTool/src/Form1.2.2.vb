@@ -116,8 +116,10 @@ Partial Public Class Form1
         Dim str_cbo_Baud As Integer = 0
 
 
-        Dim str_BootBaud As Integer = My.Settings.BootBaud
-        Dim str_UpBaud As Integer = My.Settings.UpBaud
+        Dim str_BootBaud As Integer = 0
+        Integer.TryParse(My.Settings.BootBaud, str_BootBaud)
+        Dim str_UpBaud As Integer = 0
+        Integer.TryParse(My.Settings.UpBaud, str_UpBaud)
 
         If Not IsNothing(m_Applicationconfig) Then
             Try
@@ -144,7 +146,9 @@ Partial Public Class Form1
         c_UpBaud.Text = str_UpBaud
 
         ' The saved baud value is an index into the combo's item list, not a baud rate.
-        Cbo_Baud.Text = Cbo_Baud.Items(str_cbo_Baud)
+        If str_cbo_Baud >= 0 AndAlso str_cbo_Baud < Cbo_Baud.Items.Count Then
+            Cbo_Baud.Text = Cbo_Baud.Items(str_cbo_Baud)
+        End If
         If Not String.IsNullOrEmpty(My.Settings.HexFilePath) Then
             Tb_HexFilePath.Text = My.Settings.HexFilePath
         End If
@@ -165,6 +169,8 @@ Partial Public Class Form1
             Dim allArray As String() = RText_OutputText.Lines
             Dim afterArray(allArray.Length - 1001) As String
             Array.Copy(allArray, 1000, afterArray, 0, afterArray.Length)
+            RText_OutputText.Lines = afterArray
+            RText_OutputText.SelectionStart = RText_OutputText.TextLength
         End If
         ' Keeps the newest log line in view after each change.
         RText_OutputText.ScrollToCaret()
