@@ -22,7 +22,7 @@ Partial Public Class Form1
             Return Result
         End If
 
-        If (Integer.TryParse(txt_cdataleng.Text, CbaseTemp)) Then
+        If (Integer.TryParse(txt_cdataleng.Text, CbaseTemp) AndAlso CbaseTemp > 0) Then
         Else
             MsgBox("数据长度输入有误！")
             Result.Analysis = "数据长度输入有误！！"
@@ -45,7 +45,7 @@ Partial Public Class Form1
                 bytes(i) = 0
             Next
         End If
-        For i = 0 To bytes.Length Step CbaseTemp
+        For i = 0 To bytes.Length - 1 Step CbaseTemp
             TempaddrStart = start + i
             Templist = New List(Of Byte)
             TempCpu = CbaseTemp
@@ -77,9 +77,9 @@ Partial Public Class Form1
         Dim Textfile As New FileStream(filepath, FileMode.Open, FileAccess.Read)
         Textfile.Close()
         Dim fileresult As String = File.ReadAllText(filepath)
-        ' Lines are split on carriage return; the Trim below removes the line feed left at the
-        ' start of each piece.
-        Dim fliedatalist As String() = fileresult.Trim().Split(vbCr)
+        ' Lines are split on carriage return, line feed or both; the Trim below removes any
+        ' whitespace left around each piece.
+        Dim fliedatalist As String() = fileresult.Trim().Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
         Dim LINE_LEN As Integer
         Dim OFFSET_H As Integer
         Dim LINE_TYPE As Integer
@@ -191,6 +191,7 @@ Partial Public Class Form1
                                     Result.Sendlist.Add((Result.EndAddr + i, cpuList))
                                 End If
                             Next
+                            Result.SendLen += emptyCount
                         End If
                         If Result.Sendlist.Count < 1 Then
                             Templist = New List(Of Byte)
@@ -218,7 +219,7 @@ Partial Public Class Form1
                                 Result.Sendlist(Result.Sendlist.Count - 1).Item2.AddRange(cpu_data.ToArray) '复制时，不转换成int，确保网络发送时不用再转换
                             End If
                         End If
-                        ' SendLen counts only bytes taken from data records, not zero-filled gap
+                        ' SendLen counts bytes taken from data records and zero-filled gap
                         ' bytes, while EndAddr stays one past the last data byte. The erase
                         ' command is given SendAddr and SendLen.
                         Result.SendLen += cpu_data.Count
@@ -239,9 +240,9 @@ Partial Public Class Form1
                         If LINE_LEN = 2 Then
                             cpu_OFFSET = LineData(4) * 256 + LineData(5)
                             cpu_OFFSET = cpu_OFFSET << 4
-                            ' Moving EndAddr to the segment base means the next gap is measured
-                            ' from that base, not from the end of the previous data.
-                            Result.EndAddr = cpu_OFFSET
+                            ' EndAddr moves to the segment base only when the previous data ended
+                            ' above it; otherwise the next gap is measured from the end of the previous data.
+                            If Result.EndAddr > cpu_OFFSET Then Result.EndAddr = cpu_OFFSET
                         Else
                             Result.Analysis = "文件偏移地址异常！！"
                             Return Result
