@@ -108,10 +108,14 @@ Partial Public Class Form1
                     ' On this path the caption stays 停止搜索 unless a check inside
                     ' CreateParameterlist has already clicked the button.
                     RuningLog.OutputLogsToTheControl(RText_OutputText, New RuningLogConfig("参数异常,搜索结束!", Color.Red), 1)
+                    If Btn_Search.Text = "停止搜索" Then
+                        Btn_Search.Text = "搜索"
+                    End If
                     Exit Sub
                 End If
             Else
                 MsgBox("请先选择通信协议")
+                Btn_Search.PerformClick()
             End If
 
         End If
@@ -293,12 +297,16 @@ Partial Public Class Form1
 
     ''' <summary>
     ''' Accepts only non-empty plain hex digits, with no 0x prefix or spaces, so an empty box fails
-    ''' and 0100 gives 256. Convert.ToInt32 throws OverflowException past eight digits, and eight
+    ''' and 0100 gives 256. A value too large for Int32 past eight digits returns False, and eight
     ''' digits with the top bit set give a negative number, as FFFFFFFF gives -1.
     ''' </summary>
     Public Function GetinputTextToint(str As String, ByRef result As Integer) As Boolean
         If IsHexStr(str) Then
-            result = Convert.ToInt32(str, 16) '将十六进制字符串转换为整数
+            Try
+                result = Convert.ToInt32(str, 16) '将十六进制字符串转换为整数
+            Catch ex As OverflowException
+                Return False
+            End Try
             Return True
         Else
             Return False
@@ -525,7 +533,7 @@ Partial Public Class Form1
             Return result
         End If
         ''获取单段数据的长度
-        If Not Integer.TryParse(txt_cdataleng.Text, DataLength) Then
+        If Not Integer.TryParse(txt_cdataleng.Text, DataLength) OrElse DataLength <= 0 Then
 
             result.Analysis = "数据长度输入有误！！"
             Return result
@@ -610,10 +618,9 @@ Partial Public Class Form1
         fs.Close()
 
 
-        ' With a String argument, Split on .NET Framework binds to the Char overload and splits on
-        ' the carriage return alone; the Trim in the loop removes the line feed left at the start
-        ' of each following line.
-        Dim fStr() As String = (File.ReadAllText(filepath).Trim().Split(vbCrLf))
+        ' Lines are split on CR LF, on a lone carriage return or on a lone line feed; the Trim in
+        ' the loop removes any remaining whitespace around each line.
+        Dim fStr() As String = (File.ReadAllText(filepath).Trim().Split(New String() {vbCrLf, vbCr, vbLf}, StringSplitOptions.None))
 
         Dim reclen, offset, type, aa As Integer
         Dim content As String
@@ -743,9 +750,10 @@ Partial Public Class Form1
                                     result.Sendlist.Add((result.EndAddr + index, dataContentList))
                                 End If
                             Next
+                            result.SendLen += diff
                         End If
 
-                        If result.Sendlist.Count < 1 Then
+                        If result.Sendlist.Count < 1 OrElse offset < result.EndAddr Then
                             dataContentList = New List(Of Byte)
                             dataContentList.AddRange(_data.ToArray())
                             result.Sendlist.Add((offset, dataContentList))
@@ -773,8 +781,8 @@ Partial Public Class Form1
                                 result.Sendlist(result.Sendlist.Count - 1).Item2.AddRange(_data.ToArray())
                             End If
                         End If
-                        ' SendLen counts only record bytes, not the zero fill, while EndAddr marks
-                        ' the end of the latest record.
+                        ' SendLen counts record bytes and the zero fill, while EndAddr marks the
+                        ' end of the latest record.
                         result.SendLen += _data.Count
                         result.EndAddr = offset + _data.Count
                     Case 1
