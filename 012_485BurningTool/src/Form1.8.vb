@@ -636,7 +636,6 @@ Partial Public Class Form1
             End If
         Else
             MsgBox("请先选择通信协议")
-            ReadDevbtn.PerformClick()
             Return
         End If
     End Sub
