@@ -216,6 +216,10 @@ Partial Public Class Form1
             Exit Sub
         End If
         Dim OutTime As Integer
+        If Not Integer.TryParse(Sendtimeout.Text, OutTime) Then
+            MsgBox("未输入正确的超时时间！")
+            Exit Sub
+        End If
         If m_CommunicationFlow.IsCreateProtocol Then
             Dim cmdlist = New List(Of (Cmd As Integer, m_Cmdconfig As Cmdconfig))
             Dim m_cmdconfig = New Cmdconfig({CByte(&HC5), 1, 0, 10, OutTime})
@@ -296,6 +300,10 @@ Partial Public Class Form1
             Exit Sub
         End If
         Dim OutTime As Integer
+        If Not Integer.TryParse(Sendtimeout.Text, OutTime) Then
+            MsgBox("未输入正确的超时时间！")
+            Exit Sub
+        End If
         If m_CommunicationFlow.IsCreateProtocol Then
             Dim cmdlist = New List(Of (Cmd As Integer, m_Cmdconfig As Cmdconfig))
             Dim m_cmdconfig = New Cmdconfig({CByte(&HC8), 1, 0, 10, OutTime})
