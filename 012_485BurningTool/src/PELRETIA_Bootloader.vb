@@ -167,6 +167,8 @@ Public MustInherit Class PELRETIA_Bootloader
                 Flow_Cmdlist.Add(New ValueTuple(Of Integer, Cmdconfig)(5, New Cmdconfig(192, GetSN(), 0, 0, 10, 1)))
                 Flow_Cmdlist.Add(New ValueTuple(Of Integer, Cmdconfig)(6, New Cmdconfig(192, GetSN(), 0, 0, 10, 1)))
         End Select
+        m_flowdic.Add(WorkflowTypeStr, Flow_Cmdlist)
+        Return True
     End Function
 
     Public Function FlashWriteProcess(ParamArray args As String()) As Boolean
