@@ -22,8 +22,8 @@ Public Class PELRETIA_Bootloaderconfig
             MyAddress = CType(args(0), Byte)
             ' Expects addressing flag, resend flag and SN as comma-separated text.
             Dim xx() As String = args(1).Split(","c)
-            If xx.Length < 3 Then Return False
-            If Not SetReceiverType(CType(xx(0), Boolean), CType(xx(1), Boolean), CType(xx(2), Integer), msgstr) Then Return False
+            If xx.Length < 3 Then Return " set protocol parameters fail "
+            If Not SetReceiverType(CType(xx(0), Boolean), CType(xx(1), Boolean), CType(xx(2), Integer), msgstr) Then Return msgstr
             DeviceType = CType(args(2), Byte)
             ReceiverAddress = CType(args(3), Byte)
         Catch ex As Exception
@@ -65,9 +65,9 @@ Public Class PELRETIA_Bootloaderconfig
             receiver_type = receiver_type Or &H80
         End If
         If resend Then
-            ' On resend the current ReceiverType is used in place of SN, so its sequence bits and
-            ' any flags it already holds carry into the new byte.
-            SN = ReceiverType
+            ' On resend the sequence bits of the current ReceiverType are used in place of SN;
+            ' its flag bits do not carry into the new byte.
+            SN = ReceiverType And &HF
             receiver_type = receiver_type Or &H40
         Else
             ResendSwitch = True
