@@ -32,10 +32,11 @@ Partial Public Class RuningLog
         Try
             ' FileMode.Append creates a missing file; only IOException is caught, so other
             ' failures such as denied access reach the caller.
-            Dim fs As New FileStream(m_logFile, FileMode.Append)
-            fs.Write(DataBytes, 0, DataBytes.Length)
-            fs.Close()
-            fs.Dispose()
+            Using fs As New FileStream(m_logFile, FileMode.Append)
+                fs.Write(DataBytes, 0, DataBytes.Length)
+                fs.Close()
+                fs.Dispose()
+            End Using
         Catch ex As IOException
             System.Console.WriteLine(ex.Message)
         End Try
