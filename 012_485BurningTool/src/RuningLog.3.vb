@@ -16,7 +16,7 @@ Public Class RuningLog
             ' its own thread.
             If c.InvokeRequired Then
                 Dim _delege As New Deleg_OutputLogsToTheControl(AddressOf OutputLogsToTheControl)
-                c.Invoke(_delege, c, config, Controltype)
+                Return CBool(c.Invoke(_delege, c, config, Controltype))
             Else
                 ' Messages below the shared level are dropped, so after SetLevel(2) level-1
                 ' messages are not shown.
@@ -39,8 +39,10 @@ Public Class RuningLog
                     rtb.DeselectAll()
                 End If
             End If
+            Return True
         Catch ex As Exception
-
+            System.Diagnostics.Trace.WriteLine(ex.ToString())
+            Return False
         End Try
     End Function
 
