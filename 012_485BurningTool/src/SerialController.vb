@@ -117,14 +117,14 @@ Public Class SerialController
     End Sub
     ''' <summary>
     ''' Walks the queue from the end so RemoveAt does not shift items not yet visited, dropping each
-    ''' command whose age in seconds exceeds CmdReceiveTimeout.
+    ''' command whose age in milliseconds exceeds CmdReceiveTimeout.
     ''' </summary>
     Public Sub TimerTick()
         Dim cnt As Integer = m_ReceiveQueue.Count
         For i As Integer = 0 To cnt - 1
             Dim tmpitem As Cmdconfig = m_ReceiveQueue(cnt - 1 - i)
             ''============================过期的数据丢弃
-            If (Now - tmpitem.CmdSendTime).TotalSeconds > tmpitem.CmdReceiveTimeout Then
+            If (Now - tmpitem.CmdSendTime).TotalMilliseconds > tmpitem.CmdReceiveTimeout Then
                 m_ReceiveQueue.RemoveAt(cnt - 1 - i)
             End If
         Next
@@ -182,6 +182,7 @@ Public Class SerialController
         Try
             If IsNothing(m_Serial) Then
                 m_Serial = New SerialPort(g_SerialComfig.PortName, g_SerialComfig.BaudRate, g_SerialComfig.Parity, g_SerialComfig.DataBits, g_SerialComfig.StopBits)
+                m_Serial.Handshake = g_SerialComfig.Handshake
                 AddHandler m_Serial.DataReceived, AddressOf DataReceivedHandler
                 StartPortReceiving()
                 Return True
@@ -864,6 +865,7 @@ Public Class SerialController
             isread = False
             StartPortReceiving()
         End If
+        Return True
     End Function
     ''' <summary>
     ''' Closes the port but keeps the object, so OpenSerial can reopen it with the same settings;
@@ -1018,8 +1020,8 @@ Public Class SerialController
     ''' </summary>
     Public Overrides Sub ClearSendData()
         If Not IsNothing(m_ReceiveQueue) Then
-            m_ReceiveQueue.Clear()
             SyncLock m_ReceiveBufferLock
+                m_ReceiveQueue.Clear()
                 ClearNormalReceiveBuffer()
                 ResetNormalReceiveState()
                 ResetSearchReceiveState()
