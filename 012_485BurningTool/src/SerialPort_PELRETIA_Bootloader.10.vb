@@ -234,7 +234,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
     ''' different value. A frame shorter than 6 bytes throws IndexOutOfRangeException.
     ''' </summary>
     Public Overrides Function CheckData(ByVal data As Byte()) As Boolean
-        Dim length As Integer = data(5) * 16 + data(4)
+        Dim length As Integer = data(5) * 256 + data(4)
         If data.Length <> length Then
             Return False
         End If
@@ -337,6 +337,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                                     GoTo JMP99
                                 ElseIf receivedata.Item2(8) = 2 Then
                                     g_workflowtype = &HC1
+                                    g_HandshakeBaud = sys_Baud
                                     If IsRetransmission Then '第二次高速握手只会跳转到设置流程，所以不会卡流程
                                         g_workflowtype = &HC5
                                     End If
@@ -362,7 +363,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                                     GoTo JMP99
                                 ElseIf receivedata.Item2(8) = 2 Then
                                     g_workflowtype = &HC1
-                                    ' Only this path records the handshake rate, and C1 switches
+                                    ' Each status 2 path records the handshake rate, and C1 switches
                                     ' the transmitter to g_HandshakeBaud before sending.
                                     g_HandshakeBaud = updatebaud
                                     If IsRetransmission Then '第二次高速握手只会跳转到设置流程，所以不会卡流程
@@ -497,6 +498,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                                 If receivedata.Item2(8) = 0 Then
                                     Me.AddQueue(g_richtextbox, New RuningLogConfig($"发送升级数据包成功【{index.ToString()}】!", Color.Blue), 1)
                                     IsNeedHandle = False
+                                    Cmdconfig.CmdSendCount = 0
                                     Exit For
                                 Else
                                     Me.AddQueue(g_richtextbox, New RuningLogConfig($"发送升级数据包失败【{index.ToString()}】!", Color.Red), 1)
