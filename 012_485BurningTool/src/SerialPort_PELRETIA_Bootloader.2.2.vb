@@ -21,7 +21,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                     DataList.AddRange(item.Item2)
                 Else
 
-                    For j As Integer = 0 To DataLen - 1
+                    For j As Integer = 0 To item.Item2.Count - 1
 
                         DataList.Add(item.Item2(j))
                         If DataList.Count = Maxfixlen Then
@@ -312,10 +312,11 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 If rw.Cells(0).Value = True Then
                     '           执行升级
 
-                    If rw.Cells(2).Value = "BOOT" Then
+                    If rw.Cells(5).Value = "Boot" Then
                         AddQueue(g_RText_OutputText, New RuningLogConfig(New Object() {$"设置发送器波特率为2400!", Drawing.Color.Black}), 1)
                         Call g_SerialController.SetBaudRate(2400, 1)
                         g_SendData = AssembleCommandData(193, 2)
+                        g_Cmdconfig.CmdSendData = g_SendData
                         AddQueue(g_RText_OutputText, New RuningLogConfig(New Object() {$"发送跳转APP命令!", Drawing.Color.Black}), 1)
                         g_SerialControllerSendData(g_RText_OutputText, g_SerialController, g_Cmdconfig, 1)
                         DataProcessing.Delay(3000)
@@ -326,6 +327,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
 
                         AddQueue(g_RText_OutputText, New RuningLogConfig(New Object() {$"下发擦除Flash命令!", Drawing.Color.Black}), 1)
                         g_SendData = AssembleCommandData(197, 2)
+                        g_Cmdconfig.CmdSendData = g_SendData
                         DataProcessing.Delay(1000)
                         g_SerialControllerSendData(g_RText_OutputText, g_SerialController, g_Cmdconfig, 1)
 
@@ -450,7 +452,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
 
                 End If
             Case 12
-                Parameterlist.NextAction = 10
+                Parameterlist.NextAction = 1
                 ' Each failed attempt counts toward the CmdSendCount limit checked in state 1.
                 g_Cmdconfig.CmdSendCountNow += 1
             Case 13
