@@ -47,12 +47,12 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
         For Each Newitem In SendFileconig.Sendlist
             If resultPairList.Count < BlockLength Then
                 tempint = BlockLength - resultPairList.Count
-                ' The whole item fits into the current block. Otherwise only as many of its bytes
-                ' as fill the block are taken, and that block is closed inside the loop.
+                ' The whole item fits into the current block. Otherwise its bytes are added one by
+                ' one, and each block they fill is closed inside the loop.
                 If tempint >= Newitem.Item2.Count Then
                     resultPairList.AddRange(Newitem.Item2)
                 Else
-                    For i1 As Integer = 0 To tempint - 1
+                    For i1 As Integer = 0 To Newitem.Item2.Count - 1
 
                         resultPairList.Add(Newitem.Item2(i1))
                         If resultPairList.Count = BlockLength Then
@@ -140,8 +140,9 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
         Do While (m_config.SearchEquipmentProcessSwitch = True AndAlso elapsed_time < SearchNumber)
             If start_address_dec > end_address_dec Then
 
-                ' Leaving here after the last address skips the ResetButton call at the end of the
-                ' method.
+                ' Leaving here after the last address resets the button, as the time-limit exit
+                ' does.
+                ResetButton(run_button)
                 Return True
             End If
             ' CByte throws OverflowException for values outside 0–255, so both addresses must be
@@ -427,7 +428,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
 
     ''' <summary>
     ''' Runs while UpgradeProcessSwitch stays on; only clearing that switch elsewhere ends the loop.
-    ''' For each checked row whose column 2 reads "BOOT", it sends g_Cmdconfig at 2400 baud, waits 3
+    ''' For each checked row whose column 5 reads "Boot", it sends g_Cmdconfig at 2400 baud, waits 3
     ''' s, switches to 9600, waits 1 s and sends g_Cmdconfig again. Args are grid, log box and own
     ''' address.
     ''' </summary>
@@ -445,11 +446,11 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
             For Each row As DataGridViewRow In data_grid_view.Rows
                 If row.Cells(0).Value = True Then
 
-                    If row.Cells(2).Value = "BOOT" Then
+                    If row.Cells(5).Value = "Boot" Then
                         AddQueue(gRicText, New RuningLogConfig("设置发送器波特率为2400!", Color.Black), 1)
 
                         SerialPort.SetBaudRate(2400, 1)
-                        AssembleCommandData(193, {CStr(2)})
+                        g_Cmdconfig.CmdSendData = AssembleCommandData(193, {CStr(2)})
 
                         AddQueue(gRicText, New RuningLogConfig("发送跳转APP命令!", Color.Black), 1)
 
@@ -460,7 +461,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                         SerialPort.SetBaudRate(9600, 1)
                         AddQueue(gRicText, New RuningLogConfig("下发擦除Flash命令!", Color.Black), 1)
 
-                        AssembleCommandData(197, {CStr(2)})
+                        g_Cmdconfig.CmdSendData = AssembleCommandData(197, {CStr(2)})
                         DataProcessing.Delay(1000)
 
                         g_SerialControllerSendData(gRicText, SerialPort, g_Cmdconfig, 1)
@@ -638,7 +639,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
 
             Case &HC ' 0X0C
 
-                Parameterlist.NextAction = &HA  ' 0X0A 跳转指令
+                Parameterlist.NextAction = &H1  ' 0X01 跳转指令
 
                 ' This increment is what the retry limit in step &H1 compares against
                 ' CmdSendCount.
