@@ -151,9 +151,9 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 If Parameterlist.ReceiveAddress > Me.m_config.ReceiverAddress Then
                     recvaddress = CInt(Parameterlist.ReceiveAddress)
                 Else
-                    ' The last address in the range is ReceiveAddress + length - 1; below it the
-                    ' address steps up by one, otherwise it wraps.
-                    If Me.m_config.ReceiverAddress < Parameterlist.ReceiveAddress + Parameterlist.ReceiveAddressRangeLength - 1 Then
+                    ' The last address in the range is ReceiveAddress + length - 1; below it (and
+                    ' below &HFF) the address steps up by one, otherwise it wraps.
+                    If Me.m_config.ReceiverAddress < Parameterlist.ReceiveAddress + Parameterlist.ReceiveAddressRangeLength - 1 AndAlso Me.m_config.ReceiverAddress < &HFF Then
                         recvaddress = Me.m_config.ReceiverAddress + 1
                     Else
                         recvaddress = CInt(Parameterlist.ReceiveAddress)
