@@ -383,10 +383,10 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 m_config.ResendSwitch = False
                 Parameterlist.CurrentStep = 192
 
-                ' On entry CurrentStep is 197, set by step 24, so the counter cleared here belongs
-                ' to the erase node. The search node 192 used by steps 42-49 keeps whatever count
-                ' it already has.
-                currentNode.CmdSendCountNow = 0
+                ' On entry CurrentStep is 197, set by step 24, so the search node 192 used by steps
+                ' 42-49 is looked up here and its counter cleared, giving that search its full
+                ' CmdSendCount.
+                GetSendNode(Parameterlist.CurrentStep, Parameterlist.ProcessList).CmdSendCountNow = 0
                 Parameterlist.NextAction = 42
 
             Case 42
