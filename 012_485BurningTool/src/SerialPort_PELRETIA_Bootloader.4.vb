@@ -400,13 +400,13 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 Parameterlist.NextAction = &H17I
             Case &H29
                 ' Switches the transmitter to UpgradeBaudRate and searches once more at that rate
-                ' before erasing. CurrentStep is still the node entered with, so it is that node's
-                ' counter, not the &HC0 node's, that is cleared.
+                ' before erasing. CurrentStep is still the node entered with, so the &HC0 node is
+                ' looked up to clear its counter.
                 AddQueue(Parameterlist.RText_OutputText, New RuningLogConfig(String.Format("设置发送器波特率为{0}!", Parameterlist.UpgradeBaudRate), Color.Black), 1)
                 current.SetBaudRate(Parameterlist.UpgradeBaudRate, 1)
                 m_config.ResendSwitch = False
                 Parameterlist.CurrentStep = &HC0I
-                CurrentStep.CmdSendCountNow = 0
+                GetSendNode(Parameterlist.CurrentStep, Parameterlist.ProcessList).CmdSendCountNow = 0
                 Parameterlist.NextAction = &H2AI
             Case &H2A
                 ' Unlike the earlier give-up branches, this one leaves the step unchanged; state
@@ -536,7 +536,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                     CurrentStep.CmdWriteIndex += 1
                     CurrentStep.CmdSendCountNow = 0
                     m_config.ResendSwitch = False
-                    AddQueue(Parameterlist.RText_OutputText, New RuningLogConfig(String.Format("发送升级数据包失败【{0}】失败或超时!", CurrentStep.CmdWriteIndex.ToString), Color.Red), 1)
+                    AddQueue(Parameterlist.RText_OutputText, New RuningLogConfig(String.Format("发送升级数据包失败【{0}】失败或超时!", (CurrentStep.CmdWriteIndex - 1).ToString), Color.Red), 1)
                 Else
                     Dim item = sdd.Sendlist(CurrentStep.CmdWriteIndex)
                     current.m_ReceiveQueue.Clear()
