@@ -263,9 +263,10 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 SerialController.SetBaudRate(Parameterlist.UpgradeBaudRate, 1)
                 m_config.ResendSwitch = False
                 Parameterlist.CurrentStep = Command.搜索设备
-                ' CurrentStep was 删除Flash扇区 when this call began, so this reset acts on the erase
-                ' node, not on the search node named just above.
+                ' CurrentStep was 删除Flash扇区 when this call began, so the first reset acts on the
+                ' erase node. The search node named just above is reset by looking it up directly.
                 sendcommand.CmdSendCountNow = 0
+                GetSendNode(Command.搜索设备, Parameterlist.ProcessList).CmdSendCountNow = 0
                 Parameterlist.NextAction = 42
             Case 42
                 If sendcommand.CmdSendCountNow >= sendcommand.CmdSendCount Then
