@@ -359,6 +359,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 m_config.ResendSwitch = False
                 Parameterlist.CurrentStep = ProcessCommand1.搜索.CommandCode
                 CmdSend.CmdSendCountNow = 0
+                GetSendNode(Parameterlist.CurrentStep, Parameterlist.ProcessList).CmdSendCountNow = 0
                 Parameterlist.NextAction = 42
 
             Case 42
