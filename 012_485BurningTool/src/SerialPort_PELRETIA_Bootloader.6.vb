@@ -163,7 +163,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 ' Second pass: the host is switched to the application baud rate, using the same
                 ' packet layout as in state 1.
                 Dim lBaudIndex As Integer = GetBaudRateIndex(Parameterlist.AppBaudRate)
-                Dim mytransdatas As Byte() = FillSendDataPacket(New Byte() {&H2, Parameterlist.Throughport, lBaudIndex, Parameterlist.NTimeOut, &H2})
+                Dim mytransdatas As Byte() = FillSendDataPacket(New Byte() {&H2, Parameterlist.Throughport, lBaudIndex, Parameterlist.TransnDuion, &H2})
                 AddQueue(Parameterlist.RText_OutputText, New RuningLogConfig(String.Format("设置发送器波特率为{0}!", Parameterlist.AppBaudRate), Color.Black), 1)
                 g_SerialControllerSendData(Parameterlist.RText_OutputText, m_Transmitter, mytransdatas, 1)
                 mycmdarg.CmdSendTime = DateTime.Now
@@ -213,6 +213,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 End If
                 myDevNetworkCommunication.m_ReceiveQueue.Clear()
                 myDevNetworkCommunication.m_ReceiveQueue.Add(mycmdarg)
+                mycmdarg.setCmdReceiveStatus(False)
                 Dim TransData As New List(Of Byte)
                 TransData.AddRange(New Byte() {&H3, Parameterlist.Throughport, Parameterlist.NTimeOut})
                 Dim sendCadData As Byte() = AssembleCommandData(&HC0, mycmdarg.CmdArgs(0), mycmdarg.CmdArgs(1))
