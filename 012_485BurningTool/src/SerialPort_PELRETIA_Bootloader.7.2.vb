@@ -14,7 +14,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
     ''' one.
     ''' </summary>
     Public Overrides Sub NewUpgradeProcess2(ByVal Parameterlist As Parameterlist)
-        Dim DeviceAddress As Integer
+        Dim DeviceAddress As Integer = CInt(m_config.ReceiverAddress)
         ' CmdPackage is looked up again on every call from CurrentStep. Setting CurrentStep
         ' together with NextAction therefore means the next step runs against a different command
         ' node, with its own counters, timeouts and CmdArgs.
@@ -447,7 +447,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                         ' keeps waiting until the window runs out.
                         For Each celi In CmdPackage.CmdReceiveData
                             If celi.Item2(8) = 1 Then
-                                Parameterlist.NextAction = 22
+                                Parameterlist.NextAction = 21
                                 m_config.ResendSwitch = False
                                 Parameterlist.CurrentStep = 194
                                 Exit For
