@@ -463,7 +463,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
             Case 18
                 If Cmd.CmdSendTime.AddMilliseconds(Cmd.CmdReceiveTimeout) < Now Then
                     '发送超时重发指令
-                    Parameterlist.NextAction = 3
+                    Parameterlist.NextAction = 17
                     Cmd.CmdSendCountNow += 1
                     Exit Sub
 
@@ -516,10 +516,10 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 If Cmd.CmdReceiveStatus Then
 
                     For Each itme In Cmd.CmdReceiveData
-                        ' Here byte 8 = 1 goes directly to the wait in step 22, with node 194
-                        ' selected.
+                        ' Here byte 8 = 1 goes to step 21, which sends the set-upgrade-baud
+                        ' command on node 194.
                         If itme.Item2(8) = 1 Then
-                            Parameterlist.NextAction = 22
+                            Parameterlist.NextAction = 21
                             Me.m_config.ResendSwitch = False
                             Parameterlist.CurrentStep = 194
                             Exit Sub
