@@ -306,7 +306,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 End If
             Case 10
                 If userSendConfig.CmdSendTime.AddMilliseconds(userSendConfig.CmdReceiveTimeout) < Now Then
-                    Parameterlist.NextAction = 15
+                    Parameterlist.NextAction = 9
                     userSendConfig.CmdSendCountNow = userSendConfig.CmdSendCountNow + 1
                 Else
                     If userSendConfig.OtherProtocol.UDP_TRANSPARENT_MODE_COMMAND_REPLY_STATUS Then
