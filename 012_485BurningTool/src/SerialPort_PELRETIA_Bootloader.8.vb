@@ -356,10 +356,10 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 End If
 
             Case 10
-                ' A timeout here moves on to state 15 instead of returning to state 9. A
+                ' A timeout here returns to state 9 to resend the mode change. A
                 ' non-zero reply status continues to the mode query in state 11.
                 If ComBlock.CmdSendTime.AddMilliseconds(ComBlock.CmdReceiveTimeout) < Now() Then
-                    Parameterlist.NextAction = 15
+                    Parameterlist.NextAction = 9
                     ComBlock.CmdSendCountNow = ComBlock.CmdSendCountNow + 1
                 ElseIf ComBlock.OtherProtocol.UDP_TRANSPARENT_MODE_COMMAND_REPLY_STATUS <> 0 Then
                     Parameterlist.NextAction = 11
