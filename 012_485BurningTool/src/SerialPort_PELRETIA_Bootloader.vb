@@ -317,9 +317,9 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
     ''' sum to a multiple of 256. Frames shorter than 6 bytes throw on the index.
     ''' </summary>
     Public Overrides Function CheckData(data() As Byte) As Boolean
-        ' data(5) is weighted by 16, not 256. For example, data(4)=9 and data(5)=0 give 9, and
-        ' data(4)=2 and data(5)=1 give 18.
-        Dim len = data(5) * 16 + data(4)
+        ' data(5) is weighted by 256. For example, data(4)=9 and data(5)=0 give 9, and
+        ' data(4)=2 and data(5)=1 give 258.
+        Dim len = data(5) * 256 + data(4)
         If data.Length <> len Then
             Return False
         End If
@@ -426,6 +426,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                                     Continue While
                                 ElseIf item.Item2(8) = 2 Then
                                     processstep = &HC1
+                                    jumpbaud = searchbaud
                                     If setsearch Then
                                         processstep = &HC5
                                     End If
@@ -452,8 +453,8 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                                     Continue While
                                 ElseIf item.Item2(8) = 2 Then
                                     processstep = &HC1
-                                    ' jumpbaud is set only in this branch, so the &HC1 step
-                                    ' switches the port to the rate that answered here.
+                                    ' jumpbaud is set to the rate that answered, so the &HC1
+                                    ' step switches the port to that rate.
                                     jumpbaud = currentBaudRate
                                     If setsearch Then
                                         processstep = &HC5
@@ -600,6 +601,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                                 If item2.Item2(8) = 0 Then
                                     AddQueue(richtextbox, New RuningLogConfig($"发送升级数据包成功【" & i.ToString() & "】!", Color.Blue), 1)
                                     isResend = False
+                                    myrunnode.CmdSendCount = 0
                                     Exit For
                                 End If
                                 ' Any reply whose byte 8 is not 0 ends the run. Continue While
@@ -611,8 +613,8 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
 
                         Else
                             AddQueue(richtextbox, New RuningLogConfig($"发送升级数据包超时【" & i.ToString() & "】!", Color.Red), 1)
-                            ' CmdSendCount is not reset after a packet succeeds, so the three
-                            ' retries are shared across the whole file.
+                            ' CmdSendCount is reset after a packet succeeds, so each packet
+                            ' gets its own three retries.
                             If myrunnode.CmdSendCount < 3 Then
                                 myrunnode.CmdSendCount += 1
                                 ' Stepping i back makes the For's Next send the same packet again.
