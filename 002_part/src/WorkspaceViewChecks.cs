@@ -458,6 +458,7 @@ internal class WorkspaceViewChecks
         Check(ctrl("SerialSettingsGroup").Bottom < ctrl("CurrentDeviceProfile").Top,
             "sidebar cards have consistent separation");
         GroupBox profile = (GroupBox)ctrl("CurrentDeviceProfile");
-        Check(ctrl("ManageDeviceProfiles").Top >= 0, "manage button owned by profile content");
+        Check(ctrl("ManageDeviceProfiles").Top >= 0 && profile.Contains(ctrl("ManageDeviceProfiles")),
+            "manage button owned by profile content");
     }
 }
