@@ -13,6 +13,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Reflection;
 using System.Runtime.Serialization;
+using System.Text.RegularExpressions;
 using System.Windows.Forms;
 using _485_BurningTool;
 using Newtonsoft.Json.Linq;
@@ -252,7 +253,7 @@ internal class Checks
         Require(!header.Enabled && header.CheckState == CheckState.Unchecked, "clear rows resets header");
         var status = (ToolStripStatusLabel)typeof(Form1).GetProperty("deviceCountLabel", userFlags).GetValue(main, null);
         // After clearing the rows, both counts in the status bar must show zero.
-        Require(status.Text.Contains("0 台设备") && status.Text.Contains("0 台"), "status bar resets counts");
+        Require(status.Text.Contains("0 台设备") && Regex.Matches(status.Text, @"\d+ 台").Count >= 2 && !Regex.IsMatch(status.Text, @"[1-9]\d* 台"), "status bar resets counts");
         main.Dispose();
     }
 }
