@@ -77,7 +77,9 @@ Public Class DevNetworkCommunication
     Public Overrides Sub ClearSendData()
         ' Emptying the pending-command list means later replies have no Cmdconfig left to update.
         If Not (IsNothing(m_ReceiveQueue)) Then
-            m_ReceiveQueue.Clear()
+            SyncLock m_ReceiveQueue
+                m_ReceiveQueue.Clear()
+            End SyncLock
         End If
     End Sub
     ''' <summary>
@@ -99,10 +101,12 @@ Public Class DevNetworkCommunication
         Dim tempbytes As Byte()
         Dim length As Integer
 
-        ' Runs on the worker thread until the socket is unbound or a receive fails.
-        While m_Serial.IsBound
+        ' Runs on the worker thread until the socket is unbound or a receive fails. The socket is
+        ' held here because CloseTransmitter sets m_Serial to Nothing.
+        Dim receiveSocket As Socket = m_Serial
+        While receiveSocket IsNot Nothing AndAlso receiveSocket.IsBound
             Try
-                length = m_Serial.ReceiveFrom(Recvbuff, m_SerialComfig.TargetEndPoint)
+                length = receiveSocket.ReceiveFrom(Recvbuff, m_SerialComfig.TargetEndPoint)
                 ReDim tempbytes(length - 1)
                 ' Only the received bytes are copied, for the RX log line; processing still reads
                 ' Recvbuff up to length.
@@ -207,7 +211,8 @@ Public Class DevNetworkCommunication
                 Dim tmpBuffer(length - 17 - 1) As Byte
                 Array.Copy(dataBuff, 15, tmpBuffer, 0, tmpBuffer.Length)
                 ' Walks the queue from newest to oldest; the index check skips positions that
-                ' vanished if the list was shortened during the loop.
+                ' vanished if the list was shortened after queueListCount was read.
+                SyncLock m_ReceiveQueue
                 For j As Integer = 0 To queueListCount - 1
                     If queueListCount - 1 - j < m_ReceiveQueue.Count Then
                         cmdConfig = m_ReceiveQueue(queueListCount - 1 - j)
@@ -226,6 +231,7 @@ Public Class DevNetworkCommunication
 
                     End If
                 Next
+                End SyncLock
             Case &H71
                 If length < 19 Then
                     Exit Select
@@ -240,6 +246,7 @@ Public Class DevNetworkCommunication
                 ' outside the copy.
                 If (17 + tmpBuffer.Length < dataBuff.Length) Then
                     Array.Copy(dataBuff, 17, tmpBuffer, 0, tmpBuffer.Length)
+                    SyncLock m_ReceiveQueue
                     For j As Integer = 0 To queueListCount - 1
                         If queueListCount - 1 - j < m_ReceiveQueue.Count Then
                             cmdConfig = m_ReceiveQueue(queueListCount - 1 - j)
@@ -248,6 +255,7 @@ Public Class DevNetworkCommunication
                             cmdConfig.Protocol.ParseReceiveData2(cmdConfig, tmpBuffer)
                         End If
                     Next
+                    End SyncLock
                 End If
         End Select
         Return True
