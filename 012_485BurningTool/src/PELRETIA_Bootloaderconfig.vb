@@ -26,8 +26,8 @@ Public Class PELRETIA_Bootloaderconfig
     ''' <summary>
     ''' Expects four arguments: the own address; a comma list of address flag, resend flag and SN;
     ''' the device type; and the receiver address. Each is converted implicitly. Returns an empty
-    ''' string on success, a failure message if a conversion throws, and the text "False" when the
-    ''' list is too short or SN is out of range. Fields set before a failure keep their new values.
+    ''' string on success, the SN message when SN is out of range, and a failure message when the
+    ''' list is too short or a conversion throws. Fields set before a failure keep their new values.
     ''' </summary>
     Public Function SetProtocolParam(ParamArray args As String()) As String
         Dim msgstr = ""
@@ -37,7 +37,7 @@ Public Class PELRETIA_Bootloaderconfig
             Dim ReceiverTypes = args(1).Split(",")
             If ReceiverTypes.Length < 3 OrElse
                 Not SetReceiverType(ReceiverTypes(0), ReceiverTypes(1), ReceiverTypes(2), msgstr) Then
-                Return False
+                Return If(msgstr = "", " set protocol parameters fail ", msgstr)
             End If
             DeviceType = args(2)
             ReceiverAddress = args(3)
@@ -75,9 +75,9 @@ Public Class PELRETIA_Bootloaderconfig
         Return True
     End Function
     ''' <summary>
-    ''' Works like SetReceiverType, except that when resend is set, SN is replaced by the current
-    ''' ReceiverType after the range check. The old bits are therefore kept and the resend flag is
-    ''' added, so &amp;H60 becomes ResendType.true_ Or &amp;H60.
+    ''' Works like SetReceiverType, except that when resend is set, SN is replaced by the sequence
+    ''' bits of the current ReceiverType after the range check. Its flag bits do not carry over, so
+    ''' &amp;H65 with addr False becomes ResendType.true_ Or 5.
     ''' </summary>
     Public Function SetReceiverType1(addr As Boolean, resend As Boolean, SN As Integer, Optional ByRef msgstr As String = "") As Boolean
 
@@ -91,7 +91,7 @@ Public Class PELRETIA_Bootloaderconfig
             ReceiverType_byte = ReceiverType_byte Or AddressType.OneOctet
         End If
         If resend Then
-            SN = ReceiverType
+            SN = ReceiverType And &HF
             ReceiverType_byte = ReceiverType_byte Or ResendType.true_
         Else
             ResendSwitch = True
