@@ -78,6 +78,8 @@ Module SerialBusTests
 
     Sub SearchFindsDevices()
         RunOnBus(Sub(form, port)
+                     Dim value As Integer
+                     Check(Not form.GetinputTextToint("100000000", value), "a hex value past eight digits is taken as a number")
                      Dim grid = OpenAndSearch(form, port, 2)
                      Dim first = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells(2).Value) = 1)
                      Check(CInt(first.Cells(3).Value) = 26 AndAlso CStr(first.Cells(9).Value) = "DC3262BDC7AC" AndAlso CStr(first.Cells(4).Value) = "RCU_A", "the search reply is misread")
@@ -88,17 +90,17 @@ Module SerialBusTests
     ''' <summary>
     ''' Upgrades one of two devices with an Intel HEX file. The run ends with the device's own CRC
     ''' check of every block and a jump back to the application, so "升级完成" means its flash
-    ''' holds the file.
+    ''' holds the file. Its lines end in a bare line feed.
     ''' </summary>
     Sub UpgradeWritesFirmware()
-        RunOnBus(Sub(form, port) UpgradeAndCheck(form, OpenAndSearch(form, port, 2)), "26:1", "26:2")
+        RunOnBus(Sub(form, port) UpgradeAndCheck(form, OpenAndSearch(form, port, 2), vbLf), "26:1", "26:2")
     End Sub
 
     ''' <summary>Upgrades the device at address 2 of the two listed and checks that only it ends "升级完成".</summary>
-    Friend Sub UpgradeAndCheck(form As Form1, grid As DataGridView)
+    Friend Sub UpgradeAndCheck(form As Form1, grid As DataGridView, Optional lineEnd As String = vbCrLf)
         Dim target = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells(2).Value) = 2)
         target.Cells(1).Value = True
-        Find(Of TextBox)(form, "Tb_HexFilePath").Text = WriteHexFile(5000)
+        Find(Of TextBox)(form, "Tb_HexFilePath").Text = WriteHexFile(5000, lineEnd)
         Find(Of Button)(form, "Btn_Upgrade").PerformClick()
         Check(WaitFor(Function() CStr(target.Cells(6).Value) = "升级完成", 60000), $"the upgrade ends at '{target.Cells(6).Value}'")
         Dim other = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells(2).Value) = 1)
@@ -163,8 +165,8 @@ Module SerialBusTests
                  End Sub, "26:1")
     End Sub
 
-    ''' <summary>Writes pseudo-random firmware of the given size as Intel HEX records of 16 bytes, CRLF-ended as the parser splits on CR.</summary>
-    Private Function WriteHexFile(size As Integer) As String
+    ''' <summary>Writes pseudo-random firmware of the given size as Intel HEX records of 16 bytes, each line ended by lineEnd.</summary>
+    Private Function WriteHexFile(size As Integer, Optional lineEnd As String = vbCrLf) As String
         Dim random As New Random(size)
         Dim lines As New List(Of String)()
         For address = 0 To size - 1 Step 16
@@ -177,7 +179,7 @@ Module SerialBusTests
         Next
         lines.Add(":00000001FF")
         Dim file = Path.Combine(Path.GetTempPath(), "485firmware-" & Guid.NewGuid().ToString("N") & ".hex")
-        IO.File.WriteAllText(file, String.Join(vbCrLf, lines) & vbCrLf)
+        IO.File.WriteAllText(file, String.Join(lineEnd, lines) & lineEnd)
         Return file
     End Function
 End Module
