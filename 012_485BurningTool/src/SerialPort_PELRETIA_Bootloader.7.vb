@@ -13,7 +13,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
     Public Overrides Sub NewUpgradeProcess2(Parameterlist As Parameterlist)
         ' The address of the device being upgraded, taken by step 0 from addtypeli; the search steps
         ' address their frames to it.
-        Dim deviceType As Integer = Me.m_config.ReceiverAddress
+        Dim deviceAddress As Integer = Me.m_config.ReceiverAddress
         ' Fetched once per call from the current CurrentStep. A step that changes CurrentStep
         ' keeps working on the old node until it returns, and the new node is used from the next
         ' call on.
@@ -169,7 +169,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 End If
                 Me.m_config.MyAddress = Parameterlist.StartAddress
 
-                Me.m_config.ReceiverAddress = deviceType
+                Me.m_config.ReceiverAddress = deviceAddress
 
                 udp.m_ReceiveQueue.Clear()
                 udp.m_ReceiveQueue.Add(Cmd)
@@ -311,7 +311,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 End If
                 Me.m_config.MyAddress = Parameterlist.StartAddress
 
-                Me.m_config.ReceiverAddress = deviceType
+                Me.m_config.ReceiverAddress = deviceAddress
 
                 udp.m_ReceiveQueue.Clear()
                 udp.m_ReceiveQueue.Add(Cmd)
@@ -489,7 +489,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 End If
                 Me.m_config.MyAddress = Parameterlist.StartAddress
 
-                Me.m_config.ReceiverAddress = deviceType
+                Me.m_config.ReceiverAddress = deviceAddress
 
                 udp.m_ReceiveQueue.Clear()
                 udp.m_ReceiveQueue.Add(Cmd)
@@ -669,7 +669,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 End If
                 Me.m_config.MyAddress = Parameterlist.StartAddress
 
-                Me.m_config.ReceiverAddress = deviceType
+                Me.m_config.ReceiverAddress = deviceAddress
 
                 udp.m_ReceiveQueue.Clear()
                 udp.m_ReceiveQueue.Add(Cmd)
