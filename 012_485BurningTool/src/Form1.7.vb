@@ -604,7 +604,7 @@ Partial Public Class Form1
     ''' <summary>
     ''' Reads Intel HEX records line by line and verifies each record's checksum. It tracks the
     ''' extended segment (type 2) and linear (type 4) base addresses and lays data records (type 0)
-    ''' into address-tagged chunks, each filled up to aa2 bytes before a new one starts. It succeeds
+    ''' into address-tagged chunks, each filled up to chunkLength bytes before a new one starts. It succeeds
     ''' only on an end record (type 1) that follows some data, and lines after that record are never
     ''' read. Text found between two 2A2A2A markers in the record hex is collected and passed to
     ''' SetVersionsInfo.
@@ -622,14 +622,14 @@ Partial Public Class Form1
         ' the loop removes any remaining whitespace around each line.
         Dim fStr() As String = (File.ReadAllText(filepath).Trim().Split(New String() {vbCrLf, vbCr, vbLf}, StringSplitOptions.None))
 
-        Dim reclen, offset, type, aa As Integer
+        Dim reclen, offset, type, recordChecksum As Integer
         Dim content As String
         Dim mOffsetAddr As Integer = 0
         Dim mExtOffsetAddr As Integer = 0
 
         Dim diff As Integer = 0
         Dim dataContentList As List(Of Byte)
-        Dim aa2 As Integer = 0
+        Dim chunkLength As Integer = 0
 
 
         Dim diffCnt As Integer = 0
@@ -648,7 +648,7 @@ Partial Public Class Form1
         End If
 
         ''获取单段数据的长度
-        If Not Integer.TryParse(txt_cdataleng.Text, aa2) Then
+        If Not Integer.TryParse(txt_cdataleng.Text, chunkLength) Then
 
             result.Analysis = "数据长度输入有误！！"
             Return result
@@ -658,32 +658,32 @@ Partial Public Class Form1
 
         For Each hexDataStr As String In fStr
             hexDataStr = hexDataStr.Trim()
-            Dim hnj() As Byte
+            Dim recordBytes() As Byte
             ' A blank line makes Substring(1) throw, which ends the parse as a failure; the text
             ' is decoded before the colon is checked.
             content = hexDataStr.Substring(1)
-            hnj = DataProcessing.GetStringToDataByte(content)
+            recordBytes = DataProcessing.GetStringToDataByte(content)
 
 
             ' Lines that do not start with a colon are skipped.
             If hexDataStr.Substring(0, 1) = ":" Then
 
-                reclen = hnj(0)
+                reclen = recordBytes(0)
                 ' The record's 16-bit address plus both base addresses; for example, after a type
                 ' 4 record holding 00 08 the base is 0x00080000, and a record address of 0x1000
                 ' lands at 0x00081000.
-                offset = hnj(1) * 256 + hnj(2) + mOffsetAddr + mExtOffsetAddr
-                type = hnj(3)
+                offset = recordBytes(1) * 256 + recordBytes(2) + mOffsetAddr + mExtOffsetAddr
+                type = recordBytes(3)
                 dataContentList = New List(Of Byte)
                 Dim _data(reclen - 1) As Byte
-                Array.Copy(hnj, 4, _data, 0, _data.Length)
-                aa = hnj(reclen + 4) '校验 9-17
+                Array.Copy(recordBytes, 4, _data, 0, _data.Length)
+                recordChecksum = recordBytes(reclen + 4) '校验 9-17
                 dataContentList.AddRange(_data)
 
                 ' For an intact record, the sum of every byte, checksum included, is 0 modulo 256,
                 ' which makes CalcCheckSum return 255; the check runs after the data copy, so a
                 ' record whose length byte overruns the line throws before reaching it.
-                If CalcCheckSum(hnj, hnj.Length) <> 255 Then
+                If CalcCheckSum(recordBytes, recordBytes.Length) <> 255 Then
                     result.Analysis = "校验错误,文件损坏！！"
                     Return result
                 End If
@@ -735,14 +735,14 @@ Partial Public Class Form1
                         diffCnt += 1
 
                         ' A forward jump past EndAddr is filled with zero bytes. The fill first
-                        ' tops up the last chunk to aa2 bytes, then opens one-byte chunks at the
+                        ' tops up the last chunk to chunkLength bytes, then opens one-byte chunks at the
                         ' gap address that later bytes extend. A record at or below EndAddr gets
                         ' no fill.
                         If offset - result.EndAddr > 0 Then
                             diff = offset - result.EndAddr
 
                             For index As Integer = 0 To diff - 1
-                                If result.Sendlist(result.Sendlist.Count - 1).Item2.Count < aa2 Then
+                                If result.Sendlist(result.Sendlist.Count - 1).Item2.Count < chunkLength Then
                                     result.Sendlist(result.Sendlist.Count - 1).Item2.Add(0)
                                 Else
                                     dataContentList = New List(Of Byte)
@@ -761,12 +761,12 @@ Partial Public Class Form1
 
                             ' A record that does not fit is split: the first diff bytes complete
                             ' the last chunk, and the rest start a new chunk at offset plus diff.
-                            ' With aa2 of 256, a last chunk of 248 bytes and a 16-byte record at
+                            ' With chunkLength of 256, a last chunk of 248 bytes and a 16-byte record at
                             ' 0x80F8, 8 bytes go to the old chunk and 8 bytes start a chunk at
                             ' 0x8100.
-                            If result.Sendlist(result.Sendlist.Count - 1).Item2.Count + _data.Count > aa2 Then
+                            If result.Sendlist(result.Sendlist.Count - 1).Item2.Count + _data.Count > chunkLength Then
 
-                                diff = aa2 - result.Sendlist(result.Sendlist.Count - 1).Item2.Count
+                                diff = chunkLength - result.Sendlist(result.Sendlist.Count - 1).Item2.Count
                                 dataContentList = New List(Of Byte)
 
                                 For index As Integer = 0 To reclen - 1
@@ -800,7 +800,7 @@ Partial Public Class Form1
                         If reclen = 2 Then
                             ' Segment base is the two data bytes shifted left by 4, so data bytes
                             ' 10 00 give 0x10000.
-                            mOffsetAddr = CInt(hnj(4) * 256 + hnj(5))
+                            mOffsetAddr = CInt(recordBytes(4) * 256 + recordBytes(5))
                             mOffsetAddr = mOffsetAddr << 4
                         Else
                             result.Analysis = "文件偏移地址异常！！"
@@ -812,7 +812,7 @@ Partial Public Class Form1
                             ' Linear base is the two data bytes shifted left by 16; both bases are
                             ' added to every later data address, and other record types fall
                             ' through unhandled.
-                            mExtOffsetAddr = (hnj(4) * 256 + hnj(5))
+                            mExtOffsetAddr = (recordBytes(4) * 256 + recordBytes(5))
                             mExtOffsetAddr = mExtOffsetAddr << 16
                         Else
                             result.Analysis = "文件偏移地址异常！！"
