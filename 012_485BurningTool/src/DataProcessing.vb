@@ -128,16 +128,16 @@ Public Class DataProcessing
     Public Shared Function GetMd5(ByVal filepath As String) As Byte()
         Dim mystream As FileStream
         Dim length As Long
-        Dim mydison As Byte()
+        Dim fileBytes As Byte()
         mystream = New FileStream(filepath, FileMode.Open, FileAccess.Read, FileShare.Read)
         ' ReDim takes an upper bound, so Length - 1 sizes the buffer to exactly the file length;
         ' an empty file gives a zero-length buffer and the hash of no data.
         length = mystream.Length - 1
-        ReDim mydison(length)
-        mystream.Read(mydison, 0, mydison.Length)
+        ReDim fileBytes(length)
+        mystream.Read(fileBytes, 0, fileBytes.Length)
         mystream.Close()
         ' The whole file is held in memory and hashed in one call, giving a 16-byte digest.
-        Return MD5.Create.ComputeHash(mydison)
+        Return MD5.Create.ComputeHash(fileBytes)
     End Function
     ''' <summary>
     ''' 文件的md5
@@ -147,13 +147,13 @@ Public Class DataProcessing
     Public Shared Function GetMd5String(ByVal filepath As String) As String
         Dim mystream As FileStream
         Dim length As Long
-        Dim mydison As Byte()
+        Dim fileBytes As Byte()
         mystream = New FileStream(filepath, FileMode.Open, FileAccess.Read, FileShare.Read)
         length = mystream.Length - 1
-        ReDim mydison(length)
-        mystream.Read(mydison, 0, mydison.Length)
+        ReDim fileBytes(length)
+        mystream.Read(fileBytes, 0, fileBytes.Length)
         mystream.Close()
-        Dim bytes As Byte() = MD5.Create.ComputeHash(mydison)
+        Dim bytes As Byte() = MD5.Create.ComputeHash(fileBytes)
         Dim stringbuilder As New StringBuilder
         For i = 0 To bytes.Length - 1
             ' Each digest byte becomes two lowercase hex characters, 32 in all, and the result is
