@@ -40,10 +40,10 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 Me.m_config.SingleSwitch = False
                 Parameterlist.NextAction = 1
                 udp.m_SpecialReceiveFlag = -1
-                For Each itme In Parameterlist.ProcessList
-                    itme.Item2.CmdSendCountNow = 0
-                    itme.Item2.CmdWriteIndex = 0
-                    itme.Item2.CmdReceiveStatus = False
+                For Each item In Parameterlist.ProcessList
+                    item.Item2.CmdSendCountNow = 0
+                    item.Item2.CmdWriteIndex = 0
+                    item.Item2.CmdReceiveStatus = False
                 Next
                 Me.m_config.MyAddress = Parameterlist.StartAddress
 
@@ -211,13 +211,13 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 ' Any other value keeps the step waiting until the timeout resends.
                 If Cmd.CmdReceiveStatus Then
 
-                    For Each itme In Cmd.CmdReceiveData
-                        If itme.Item2(8) = 1 Then
+                    For Each item In Cmd.CmdReceiveData
+                        If item.Item2(8) = 1 Then
                             Parameterlist.NextAction = 21
                             Me.m_config.ResendSwitch = False
                             Parameterlist.CurrentStep = 194
                             Exit Sub
-                        ElseIf itme.Item2(8) = 2 Then
+                        ElseIf item.Item2(8) = 2 Then
                             Parameterlist.NextAction = 13
                             Parameterlist.CurrentStep = 193
                             Me.m_config.ResendSwitch = False
@@ -338,13 +338,13 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
 
                 If Cmd.CmdReceiveStatus Then
 
-                    For Each itme In Cmd.CmdReceiveData
-                        If itme.Item2(8) = 1 Then
+                    For Each item In Cmd.CmdReceiveData
+                        If item.Item2(8) = 1 Then
                             Parameterlist.NextAction = 21
                             Me.m_config.ResendSwitch = False
                             Parameterlist.CurrentStep = 194
                             Exit Sub
-                        ElseIf itme.Item2(8) = 2 Then
+                        ElseIf item.Item2(8) = 2 Then
                             Parameterlist.NextAction = 13
                             Parameterlist.CurrentStep = 193
                             Me.m_config.ResendSwitch = False
@@ -393,8 +393,8 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 ' failed attempt and resends.
                 If Cmd.CmdReceiveStatus Then
 
-                    For Each itme In Cmd.CmdReceiveData
-                        If itme.Item2(8) = 0 Then
+                    For Each item In Cmd.CmdReceiveData
+                        If item.Item2(8) = 0 Then
                             Parameterlist.NextAction = 15
                             Parameterlist.CurrentStep = 192
                             Me.m_config.ResendSwitch = False
@@ -515,16 +515,16 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 End If
                 If Cmd.CmdReceiveStatus Then
 
-                    For Each itme In Cmd.CmdReceiveData
+                    For Each item In Cmd.CmdReceiveData
                         ' Here byte 8 = 1 goes to step 21, which sends the set-upgrade-baud
                         ' command on node 194.
-                        If itme.Item2(8) = 1 Then
+                        If item.Item2(8) = 1 Then
                             Parameterlist.NextAction = 21
                             Me.m_config.ResendSwitch = False
                             Parameterlist.CurrentStep = 194
                             Exit Sub
 
-                        ElseIf itme.Item2(8) = 2 Then
+                        ElseIf item.Item2(8) = 2 Then
                             ' A reply of 2 leaves NextAction at 20, so the step keeps waiting
                             ' until the timeout resends the search.
                             Exit Sub
@@ -568,10 +568,10 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 End If
 
                 If Cmd.CmdReceiveStatus Then
-                    For Each itme In Cmd.CmdReceiveData
+                    For Each item In Cmd.CmdReceiveData
                         ' Byte 8 = 0 acknowledges the command. Any other reply costs one attempt
                         ' and resends.
-                        If itme.Item2(8) = 0 Then
+                        If item.Item2(8) = 0 Then
                             Parameterlist.NextAction = 41
                             Me.m_config.ResendSwitch = False
                             ' Node 197 is selected here, so the host setup in steps 41, 42, 23 and
@@ -695,8 +695,8 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 ' without raising the count, so only timeouts use up the retries.
                 If Cmd.CmdReceiveStatus Then
 
-                    For Each itme In Cmd.CmdReceiveData
-                        If itme.Item2(8) = 1 Then
+                    For Each item In Cmd.CmdReceiveData
+                        If item.Item2(8) = 1 Then
                             Parameterlist.NextAction = 27
                             Me.m_config.ResendSwitch = False
                             Parameterlist.CurrentStep = 197
@@ -745,8 +745,8 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
 
                 If Cmd.CmdReceiveStatus Then
 
-                    For Each itme In Cmd.CmdReceiveData
-                        If itme.Item2(8) = 0 Then
+                    For Each item In Cmd.CmdReceiveData
+                        If item.Item2(8) = 0 Then
                             Parameterlist.NextAction = 29
                             Parameterlist.CurrentStep = 195
                             Me.m_config.ResendSwitch = False
@@ -822,10 +822,10 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
 
 
                 If Cmd.CmdReceiveStatus Then
-                    For Each itme In Cmd.CmdReceiveData
+                    For Each item In Cmd.CmdReceiveData
                         ' Byte 8 = 0 acknowledges the packet. The index moves on and the retry
                         ' count starts over for the next packet.
-                        If itme.Item2(8) = 0 Then
+                        If item.Item2(8) = 0 Then
                             Parameterlist.NextAction = 29
                             Cmd.CmdWriteIndex += 1
                             Cmd.CmdSendCountNow = 0
@@ -879,10 +879,10 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                 End If
 
                 If Cmd.CmdReceiveStatus Then
-                    For Each itme In Cmd.CmdReceiveData
+                    For Each item In Cmd.CmdReceiveData
                         ' Byte 8 = 0 accepts the verification and selects node 193 for the jump
                         ' back. Anything else costs one attempt.
-                        If itme.Item2(8) = 0 Then
+                        If item.Item2(8) = 0 Then
                             Parameterlist.NextAction = 35
                             Me.m_config.ResendSwitch = False
                             Parameterlist.CurrentStep = 193
@@ -936,8 +936,8 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
                     Exit Sub
                 End If
                 If Cmd.CmdReceiveStatus Then
-                    For Each itme In Cmd.CmdReceiveData
-                        If itme.Item2(8) = 0 Then
+                    For Each item In Cmd.CmdReceiveData
+                        If item.Item2(8) = 0 Then
                             ' Success marks the device's row green as finished and returns to step
                             ' 0 with node 192, which loads the next device.
                             SetUpgradeProgressProgressbar(Parameterlist.DataGrid, Me.m_config.ReceiverAddress, Me.m_config.DeviceType, "升级完成", Color.Green)
