@@ -234,7 +234,7 @@ Public Class DataProcessing
     ''' </summary>
     ''' <param name="isReply">是否成功收到消息的标志</param>
     ''' <param name="TimeOut">等待消息的延时（单位毫秒）</param>
-    Public Shared Sub WaitReply(ByVal isReply As Boolean, ByVal TimeOut As Integer)
+    Public Shared Sub WaitReply(ByRef isReply As Boolean, ByVal TimeOut As Integer)
         Dim t_int As Integer
         Dim tickold As Integer
         tickold = My.Computer.Clock.TickCount
