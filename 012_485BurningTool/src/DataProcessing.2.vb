@@ -192,7 +192,7 @@ Public Class DataProcessing
     End Function
 
     '轮询查询是否收到了正确的回复
-    Public Shared Sub WaitReply(ByVal isReply As Boolean, ByVal TimeOut As Integer)
+    Public Shared Sub WaitReply(ByRef isReply As Boolean, ByVal TimeOut As Integer)
         Dim TickCount As Integer = My.Computer.Clock.TickCount
         Dim useTime As Integer
         isReply = False
