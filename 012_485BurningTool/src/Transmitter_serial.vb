@@ -54,6 +54,7 @@ Public Class SerialController
                 m_Serial = New SerialPort(g_SerialComfig.PortName, g_SerialComfig.BaudRate, g_SerialComfig.Parity, g_SerialComfig.DataBits, g_SerialComfig.StopBits)
 
                 AddHandler m_Serial.DataReceived, New SerialDataReceivedEventHandler(AddressOf DataReceivedHandler)
+                Me.isread = False
                 m_Serial.Open()
             Else
                 Dim portOpen As Boolean = False
@@ -79,6 +80,7 @@ Public Class SerialController
                 m_Serial.Handshake = g_SerialComfig.Handshake
 
                 If portOpen = True Then
+                    Me.isread = False
                     m_Serial.Open()
 
                 End If
