@@ -427,7 +427,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
     End Function
 
     ''' <summary>
-    ''' Runs while UpgradeProcessSwitch stays on; only clearing that switch elsewhere ends the loop.
+    ''' Runs while UpgradeProcessSwitch is on and clears it after one pass over the rows.
     ''' For each checked row whose column 5 reads "Boot", it sends g_Cmdconfig at 2400 baud, waits 3
     ''' s, switches to 9600, waits 1 s and sends g_Cmdconfig again. Args are grid, log box and own
     ''' address.
@@ -469,6 +469,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
 
                 End If
             Next
+            m_config.UpgradeProcessSwitch = False
 
         Loop
 
