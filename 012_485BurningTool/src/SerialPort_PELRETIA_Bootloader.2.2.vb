@@ -338,6 +338,7 @@ Partial Public Class SerialPort_PELRETIA_Bootloader
 
                 End If
             Next
+            m_config.UpgradeProcessSwitch = False
         Loop
     End Function
     Public Overrides Sub SetSearchEquipmentProcessSwitch(ByVal iswitch As Boolean)
