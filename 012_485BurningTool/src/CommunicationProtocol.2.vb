@@ -76,7 +76,7 @@ Public MustInherit Class CommunicationProtocol
     Public Shared Function CreateAbstractObject(communicationType As CommunicationFlow.CommunicationType, protocolType As CommunicationFlow.ProtocolEnum) As CommunicationProtocol
 
         Select Case protocolType
-            Case CommunicationFlow.ProtocolEnum.PELRETIA_Bootloader_通信协议
+            Case CommunicationFlow.ProtocolEnum.PELRETIA_Bootloader
                 Return DirectCast(PELRETIA_Bootloader.CreateProtocol(communicationType), CommunicationProtocol)
         End Select
 
