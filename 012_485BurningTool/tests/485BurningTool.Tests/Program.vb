@@ -52,6 +52,7 @@ Module Program
         Run("log filter and pause", AddressOf WorkspaceTests.LogFilterAndPause)
         Run("settings are kept between runs", AddressOf WorkspaceTests.SettingsKeptBetweenRuns)
         Run("search frame carries its length and checksum; replies are checked", AddressOf ProtocolTests.ChecksumAndHex)
+        Run("reply wait and flash write end on their own", AddressOf ProtocolTests.WaitsEndOnTheirOwn)
         Console.WriteLine($"{failures} failed")
         Return failures
     End Function

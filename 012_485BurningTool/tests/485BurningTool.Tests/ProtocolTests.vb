@@ -16,4 +16,22 @@ Module ProtocolTests
         Check(Not protocol.CheckData(reply), "a changed byte passes the checksum")
         Check(Not protocol.CheckData(frame.Take(frame.Length - 1).ToArray()), "a short frame passes")
     End Sub
+
+    Private replied As Boolean
+
+    Sub WaitsEndOnTheirOwn()
+        ' A reply flag set by another thread during the wait ends WaitReply early.
+        Dim watch = Diagnostics.Stopwatch.StartNew()
+        Using setter As New Threading.Timer(Sub(state) replied = True, Nothing, 200, Threading.Timeout.Infinite)
+            DataProcessing.WaitReply(replied, 5000)
+        End Using
+        Check(watch.ElapsedMilliseconds < 3000, "WaitReply does not see the reply flag set during the wait")
+        ' WriteFlash with the upgrade switch on makes one pass over the rows and clears the switch.
+        Dim protocol As New SerialPort_PELRETIA_Bootloader()
+        protocol.m_config.UpgradeProcessSwitch = True
+        Dim writer As New Threading.Thread(Sub() protocol.WriteFlash(New Cmdconfig(), New DataGridView(), New RichTextBox(), 1)) With {.IsBackground = True}
+        writer.Start()
+        Check(writer.Join(3000), "WriteFlash does not end with the upgrade switch on")
+        Check(Not protocol.m_config.UpgradeProcessSwitch, "WriteFlash leaves the upgrade switch on")
+    End Sub
 End Module
